@@ -8,6 +8,11 @@ namespace WebAPIConnectLib
         public HttpResponseMessage Response;
         public string ErrorMessages { get; set; }
 
+        public WebApiResponse(HttpResponseMessage response)
+        {
+            Response = response;
+        }
+
         public bool IsSuccessStatusCode()
         {
             return this.Response.IsSuccessStatusCode;

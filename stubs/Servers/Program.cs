@@ -1,0 +1,18 @@
+// Stand-in server for the outside services this suite talks to; none of them can be had here.
+// Each service answers under its own path prefix, from what it was sent and what it stored:
+//   /webapi/  the suite's web API (WebApi.cs)
+// Start: dotnet run --project stubs/Servers -- --urls http://127.0.0.1:5080 [settings, see README]
+var app = StandInServer.Create(args);
+app.Run();
+
+public static class StandInServer
+{
+    public static WebApplication Create(string[] args)
+    {
+        var builder = WebApplication.CreateBuilder(args);
+        builder.Logging.SetMinimumLevel(LogLevel.Warning);
+        var app = builder.Build();
+        WebApi.Map(app, app.Configuration.GetSection("WebApi"));
+        return app;
+    }
+}
