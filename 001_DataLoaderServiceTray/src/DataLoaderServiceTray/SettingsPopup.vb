@@ -84,8 +84,7 @@ Public Class SettingsPopup
         tokenInput.Width = 280
         tokenInput.Top = 28
         tokenInput.Left = 20
-        ' This reads CurrentToken, while the Save handler compares against GetToken.
-        tokenInput.Text = MachineInfo.CurrentToken()
+        tokenInput.Text = MachineInfo.GetToken()
         Me.Controls.Add(tokenInput)
 
 
@@ -358,7 +357,7 @@ Public Class SettingsPopup
             ' This request runs synchronously in the Shown handler, so the window does not respond
             ' until the server answers or the request fails. Any failure, including an unparseable
             ' version, lands in the Catch below.
-            Dim request As New Global.AdvancedHttpWebRequest(Configuration.WsUrl() & "dataloader/version", "GET", "gzip, deflate")
+            Dim request As New WebRequests.AdvancedHttpWebRequest(Configuration.WsUrl() & "dataloader/version", "GET", "gzip, deflate")
             ' This uses the proxy settings already stored, not unsaved edits in this window.
             Configuration.ApplyProxySettings(request.Base)
             Dim result As String = request.GetResponseAsText()

@@ -74,7 +74,7 @@ Public Class SettingsPopup
         tbToken.Width = 280
         tbToken.Top = 28
         tbToken.Left = 20
-        tbToken.Text = MachineInfo.CurrentToken()
+        tbToken.Text = MachineInfo.GetToken()
         Controls.Add(tbToken)
 
         Dim lbVersionLabel As Label = New Label
