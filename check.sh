@@ -4,3 +4,9 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Payroll.slnx
 dotnet test Payroll.slnx --no-build
+
+# The Visual Basic tray (net48) runs its tests with xunit's console runner under Mono and Xvfb.
+packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
+(cd 001_DataLoaderServiceTray/tests/bin/Debug/net48 &&
+  MONO_IOMAP=all xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
+    DataLoaderServiceTray.Tests.dll -noshadow -parallel none)

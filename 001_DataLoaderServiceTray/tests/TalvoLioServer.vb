@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' Runs the stand-in server (stubs/Servers, built by the one build command) on 127.0.0.1 and a free
-''' port with the given DataLoader version and registered tokens; Url is its TalvoLio prefix.
+''' port, registering the token "registered"; Url is its TalvoLio prefix.
 ''' </summary>
 Public NotInheritable Class TalvoLioServer
     Implements IDisposable
@@ -11,14 +11,14 @@ Public NotInheritable Class TalvoLioServer
     Private ReadOnly _Process As Process
     Public ReadOnly Property Url As String
 
-    Public Sub New(version As String, tokens As String)
+    Public Sub New()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
         listener.Stop()
         Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
         Dim servers As String = Path.Combine(root, "stubs", "Servers", "bin", "Debug", "net10.0", "Servers.dll")
-        _Process = Process.Start(New ProcessStartInfo("dotnet", $"""{servers}"" --urls http://127.0.0.1:{port} --TalvoLio:Version={version} --TalvoLio:Tokens={tokens}") With {.UseShellExecute = False})
+        _Process = Process.Start(New ProcessStartInfo("dotnet", $"""{servers}"" --urls http://127.0.0.1:{port} --TalvoLio:Tokens=registered") With {.UseShellExecute = False})
         Url = $"http://127.0.0.1:{port}/talvolio/"
         For attempt As Integer = 1 To 100
             Try
@@ -35,21 +35,5 @@ Public NotInheritable Class TalvoLioServer
     Public Sub Dispose() Implements IDisposable.Dispose
         _Process.Kill()
         _Process.WaitForExit()
-    End Sub
-End Class
-
-''' <summary>
-''' Two stand-in servers that register the token "registered": one answers a DataLoader version newer
-''' than the program's 1.0.0.0, the other the same 1.0.0.
-''' </summary>
-Public NotInheritable Class TalvoLioFixture
-    Implements IDisposable
-
-    Public ReadOnly Property Newer As New TalvoLioServer("9.9.9", "registered")
-    Public ReadOnly Property Same As New TalvoLioServer("1.0.0", "registered")
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Newer.Dispose()
-        Same.Dispose()
     End Sub
 End Class

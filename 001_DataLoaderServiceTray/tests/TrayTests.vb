@@ -3,35 +3,25 @@ Imports Dornetor.DataLoader
 
 ''' <summary>
 ''' The tray program's jobs, through its forms as Sub Main starts them, against the stand-in
-''' TalvoLio server. Message boxes are closed by a timer and their captions recorded.
+''' TalvoLio server.
 ''' </summary>
 Public Class TrayTests
-    Implements IClassFixture(Of TalvoLioFixture), IDisposable
+    Implements IClassFixture(Of TalvoLioServer), IDisposable
 
-    Private ReadOnly _Servers As TalvoLioFixture
+    Private ReadOnly _Server As TalvoLioServer
     Private ReadOnly _Dir As String = AppDomain.CurrentDomain.BaseDirectory
-    Private ReadOnly _MessageBoxes As New List(Of String)
-    Private WithEvents _MessageBoxCloser As New Timer With {.Interval = 100, .Enabled = True}
 
-    Public Sub New(servers As TalvoLioFixture)
-        _Servers = servers
+    Public Sub New(server As TalvoLioServer)
+        _Server = server
         For Each file As String In {Configuration.SETTINGS_FILE_PATH, PortableSettings.PORTABLE_PID_FILE_PATH, Path.Combine(_Dir, "log.xml")}
             IO.File.Delete(file)
         Next
-        Configuration.Write("WsUrl", _Servers.Newer.Url)
+        Configuration.Write("WsUrl", _Server.Url)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _MessageBoxCloser.Dispose()
         For Each form As Form In Application.OpenForms.Cast(Of Form).ToList()
             form.Close()
-        Next
-    End Sub
-
-    Private Sub CloseMessageBoxes() Handles _MessageBoxCloser.Tick
-        For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType().Name.Contains("MessageBox")).ToList()
-            _MessageBoxes.Add(box.Text)
-            box.Close()
         Next
     End Sub
 
@@ -53,33 +43,6 @@ Public Class TrayTests
 
     Private Shared Function Field(Of T)(owner As Object, name As String) As T
         Return CType(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
-    End Function
-
-    Private Shared Function Find(Of T As Control)(form As Form, match As Func(Of T, Boolean)) As T
-        Return form.Controls.OfType(Of T).Single(match)
-    End Function
-
-    ''' <summary>
-    ''' Clicks the gear of the status window, runs the action on the Settings window it opens, and
-    ''' returns when that window has closed (the action must close it).
-    ''' </summary>
-    Private Shared Sub WithSettings(status As StatusPopup, action As Action(Of SettingsPopup))
-        Dim opener As New Timer With {.Interval = 50}
-        AddHandler opener.Tick,
-            Sub()
-                Dim settings As SettingsPopup = Application.OpenForms.OfType(Of SettingsPopup).FirstOrDefault()
-                If settings Is Nothing OrElse settings.Controls.Count = 0 Then Return
-                opener.Stop()
-                action(settings)
-            End Sub
-        opener.Start()
-        Dim gear As PictureBox = Find(Of PictureBox)(status, Function(p) p.Cursor Is Cursors.Hand)
-        GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(gear, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
-        opener.Dispose()
-    End Sub
-
-    Private Shared Function Text(form As Form, startsWith As String) As String
-        Return Find(Of Label)(form, Function(l) l.Text.StartsWith(startsWith)).Text
     End Function
 
     Private Sub MakePortableAndRunning()
