@@ -2,6 +2,13 @@
 # Builds everything and runs every test, starting the services the tests need.
 set -euo pipefail
 cd "$(dirname "$0")"
+
+# PostgreSQL for the Meridian databases: started when not running, with the role the tests use.
+cluster=$(pg_lsclusters -h | head -n 1)
+[[ "$cluster" == *online* ]] || pg_ctlcluster $(echo "$cluster" | cut -d' ' -f1-2) start
+su postgres -c "psql -tAc \"select 1 from pg_roles where rolname = 'payroll'\"" | grep -q 1 ||
+  su postgres -c "psql -c \"create role payroll login superuser password 'payroll'\""
+
 dotnet build Payroll.slnx
 dotnet test Payroll.slnx --no-build
 

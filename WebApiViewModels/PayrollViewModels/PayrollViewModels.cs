@@ -49,3 +49,16 @@ namespace WebApiViewModels.PayrollViewModels
         public string Type { get; set; }
     }
 }
+
+namespace WebApiViewModels.PayrollViewModels
+{
+    // An STP submission of a pay event: its service type (PAYEVNT0003, PAYEVNT0004U, ...), its
+    // SbrEnums.SbrHeaderStatus and the gateway's receipt (message or request) id.
+    public class SbrHeader
+    {
+        public int SbrHeaderId { get; set; }
+        public string ServiceType { get; set; }
+        public int Status { get; set; }
+        public string ReceiptId { get; set; }
+    }
+}

@@ -125,3 +125,9 @@ namespace WebApiViewModels.SbrViewModels
         public decimal? PayeeDeductionAmount { get; set; }
     }
 }
+
+namespace WebApiViewModels.SbrViewModels
+{
+    // The caller's progress log.
+    public delegate void progressLogsHandler(string message);
+}
