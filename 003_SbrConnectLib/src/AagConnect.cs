@@ -92,7 +92,7 @@ namespace SbrConnectLib
                 // Get current user identifier using stored token and refresh it if necessary
                 switch (superChoiceParams.DbType)
                 {
-                    case nameof(DbTypeEnum.MSSQL):
+                    case nameof(DbTypeEnum.Meridian):
                         dbContext = new MeridianDbContext() { CommonServerName = superChoiceParams.CmnDbServerName, CommonDatabaseName = superChoiceParams.CmnDbName, CommonUserName = superChoiceParams.CmnDbUserName, CommonPassword = superChoiceParams.CmnDbPassword };
                         aagDbMgr = new AagDbManager(dbContext);
                         userIdentifier = AagCrypt.Base64AndDecrypt(aagDbMgr.GetAagToken());
@@ -120,7 +120,7 @@ namespace SbrConnectLib
                     // Store the new token ready for next time
                     switch (superChoiceParams.DbType)
                     {
-                        case nameof(DbTypeEnum.MSSQL):
+                        case nameof(DbTypeEnum.Meridian):
                             aagDbMgr.SetAagToken(AagCrypt.EncryptAndBase64(userIdentifier));
                             break;
                     }
@@ -138,7 +138,7 @@ namespace SbrConnectLib
             {
                 switch (superChoiceParams.DbType)
                 {
-                    case nameof(DbTypeEnum.MSSQL):
+                    case nameof(DbTypeEnum.Meridian):
                         aagDbMgr?.Dispose();
                         break;
                 }

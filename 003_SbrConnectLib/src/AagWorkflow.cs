@@ -39,7 +39,7 @@ namespace SbrConnectLib
                 throw new Exception("Access ATO Gateway (AAG) doesn't support exporting payloads.");
 
             // Database configuration
-            if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+            if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
             {
                 ctx = new MeridianDbContext()
                 {
@@ -82,7 +82,7 @@ namespace SbrConnectLib
         private SbrHeader GetSbrHeaderById(int headerId)
         {
             SbrHeader sbrhdrrec = null;
-            if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+            if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
             {
                 var sbrCtrl = new SbrController(ctx);
                 sbrhdrrec = sbrCtrl.GetSbrHeaderById(headerId);
@@ -98,13 +98,13 @@ namespace SbrConnectLib
         private static SuperChoiceServiceTypes GetSuperChoiceServiceType(SbrHeader sbrheaderrec) =>
             (SbrHeaderStatus)Enum.ToObject(typeof(SbrHeaderStatus), sbrheaderrec.Status) switch
             {
-                SbrHeaderStatus.Prepared => (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U") ? SuperChoiceServiceTypes.SubmitUpdate : SuperChoiceServiceTypes.SubmitReport,
-                SbrHeaderStatus.Lodged or SbrHeaderStatus.StillPending => SuperChoiceServiceTypes.GetResult,
+                SbrHeaderStatus.SEND => (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U") ? SuperChoiceServiceTypes.SubmitUpdate : SuperChoiceServiceTypes.SubmitReport,
+                SbrHeaderStatus.SENTTOGATEWAY or SbrHeaderStatus.RECEIVED => SuperChoiceServiceTypes.GetResult,
                 _ => SuperChoiceServiceTypes.Unknown,
             };
 
         private SbrPayEventTypes GetSbrPayEventTypesFromServiceType(string serviceType) =>
-            Enum.TryParse(serviceType.TrimEnd(), out SbrPayEventTypes payEventType) ? payEventType : SbrPayEventTypes.Nonsense;
+            Enum.TryParse(serviceType.TrimEnd(), out SbrPayEventTypes payEventType) ? payEventType : SbrPayEventTypes.UNKNOWN;
 
         public McsExitCodes ProcessRequest()
         {
@@ -132,7 +132,7 @@ namespace SbrConnectLib
                     case SuperChoiceServiceTypes.AuthenticateCredential:
                         {
                             // No more to do. AAG Token has been verified valid.
-                            return McsExitCodes.InvalidParamsError;
+                            return McsExitCodes.Success;
                         }
                     case SuperChoiceServiceTypes.PreSubmitReport:
                     case SuperChoiceServiceTypes.PreSubmitUpdate:
@@ -176,11 +176,11 @@ namespace SbrConnectLib
 
         private string GetPayloadFromSbrHeaderId(int headerId, bool isUpdate)
         {
-            if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+            if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
             {
                 switch (SuperChoiceParams.SbrPayEventType)
                 {
-                    case SbrPayEventTypes.PAYEVNT0004P:
+                    case SbrPayEventTypes.PAYEVNT0004:
                     case SbrPayEventTypes.PAYEVNT0004U:
                         {
                             var aagCntrl0004 = new AagController0004(ctx);
@@ -197,7 +197,7 @@ namespace SbrConnectLib
             {
                 switch (SuperChoiceParams.SbrPayEventType)
                 {
-                    case SbrPayEventTypes.PAYEVNT0004P:
+                    case SbrPayEventTypes.PAYEVNT0004:
                     case SbrPayEventTypes.PAYEVNT0004U:
                         {
                             var aagCntrl0004 = new WeAagController0004(weCtx);
@@ -236,11 +236,11 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0)
             {
-                if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+                if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     switch (SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrPayEventTypes.PAYEVNT0004P:
+                        case SbrPayEventTypes.PAYEVNT0004:
                         case SbrPayEventTypes.PAYEVNT0004U:
                             {
                                 var aagCntrl0004 = new AagController0004(ctx);
@@ -259,7 +259,7 @@ namespace SbrConnectLib
                 {
                     switch (SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrPayEventTypes.PAYEVNT0004P:
+                        case SbrPayEventTypes.PAYEVNT0004:
                         case SbrPayEventTypes.PAYEVNT0004U:
                             {
                                 var aagCntrl0004 = new WeAagController0004(weCtx);
@@ -281,7 +281,7 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0 && response != null)
             {
-                if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+                if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     var aagCntrl0004 = new AagController0004(ctx);
                     aagCntrl0004.SaveResponseToSbrHeader(sbrHeaderId, status, response, detailedResponse, payloadJson, responseJson, receiptId);
@@ -298,11 +298,11 @@ namespace SbrConnectLib
         {
             if (sbrHeaderId > 0 && batchLodgeQueryResult.BatchLodgeQueryResponse != null)
             {
-                if (SuperChoiceParams.DbType == DbTypeEnum.MeridianSuperDb.ToString())
+                if (SuperChoiceParams.DbType == DbTypeEnum.Meridian.ToString())
                 {
                     switch (SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrPayEventTypes.PAYEVNT0004P:
+                        case SbrPayEventTypes.PAYEVNT0004:
                         case SbrPayEventTypes.PAYEVNT0004U:
                             {
                                 var aagCntrl0004 = new AagController0004(ctx);
@@ -321,7 +321,7 @@ namespace SbrConnectLib
                 {
                     switch (SuperChoiceParams.SbrPayEventType)
                     {
-                        case SbrPayEventTypes.PAYEVNT0004P:
+                        case SbrPayEventTypes.PAYEVNT0004:
                         case SbrPayEventTypes.PAYEVNT0004U:
                             {
                                 var aagCntrl0004 = new WeAagController0004(weCtx);

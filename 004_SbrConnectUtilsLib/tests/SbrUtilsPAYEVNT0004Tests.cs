@@ -26,7 +26,7 @@ public class SbrUtilsPAYEVNT0004Tests
     {
         var view = new PayEvnt0004View
         {
-            BmsId = "BMS-1", PreviousBmsId = "", PayerAbn = "12 345 678 901", PayerWpn = "W 1", PayerBranchCode = "1",
+            BmsId = "BMS-1", PreviousBmsId = "", PayerAbn = "12 345 678 901", PayerWpn = "W 1", PayerBranchCode = 1,
             PayeeRecordCount = 3, PayerTotalPaygwAmount = 10.005M, PayerTotalGrossPaymentsAmount = null,
             IntRegisteredAgentAbn = "98 765 432 109", IntRegisteredAgentNumber = "  "
         };

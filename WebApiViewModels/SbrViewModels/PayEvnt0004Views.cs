@@ -10,7 +10,7 @@ namespace WebApiViewModels.SbrViewModels
         public string PreviousBmsId { get; set; }
         public string PayerAbn { get; set; }
         public string PayerWpn { get; set; }
-        public string PayerBranchCode { get; set; }
+        public int PayerBranchCode { get; set; }
         public string PayerOrganisationName { get; set; }
         public string PayerContactName { get; set; }
         public string PayerEmailAddress { get; set; }

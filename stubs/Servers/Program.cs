@@ -2,6 +2,8 @@
 // Each service answers under its own path prefix, from what it was sent and what it stored:
 //   /talvolio/  the TalvoLio web service (TalvoLio.cs)
 //   /webapi/    the suite's web API (WebApi.cs)
+//   /superchoice/  the SuperChoice STP gateway (SuperChoice.cs)
+//   /aag/       the Access ATO Gateway (Aag.cs)
 // Start: dotnet run --project stubs/Servers -- --urls http://127.0.0.1:5080 [settings, see README]
 var app = StandInServer.Create(args);
 app.Run();
@@ -15,6 +17,8 @@ public static class StandInServer
         var app = builder.Build();
         TalvoLio.Map(app, app.Configuration.GetSection("TalvoLio"));
         WebApi.Map(app, app.Configuration.GetSection("WebApi"));
+        SuperChoice.Map(app, app.Configuration.GetSection("SuperChoice"));
+        Aag.Map(app, app.Configuration.GetSection("Aag"));
         return app;
     }
 }

@@ -49,8 +49,12 @@ namespace MeridianConnectLib.Mappers
 
         static List<T> Rows<T>(DbConnection c, string sql, object values) => c.Query<T>(sql, values).ToList();
 
+        /// <summary>
+        /// The records of the header's pay event; none (default) when the header or its pay event is missing.
+        /// </summary>
         protected (PAYEVNT0003, List<PAYEVNTEMP0003>) ReadPayEvnt0003(int id, bool isUpdate) => Query(c =>
-            (SbrUtils.GeneratePayEvntPayloadDb(c.QuerySingle<PayEvnt0003View>(PayEvent, new { id }), isUpdate),
+            c.QuerySingleOrDefault<PayEvnt0003View>(PayEvent, new { id }) is not PayEvnt0003View payer ? default :
+            (SbrUtils.GeneratePayEvntPayloadDb(payer, isUpdate),
              c.Query<int>(PayeeIds, new { id }).Select(payee => SbrUtils.GeneratePayEvntEmpPayloadDb(
                  c.QuerySingle<PayEvnt0003EmpView>(Payee, new { payee }),
                  Rows<PayEvnt0003EmpEtpView>(c, "select * from payee_etp where PayeeId = @payee order by Id", new { payee }),
@@ -58,7 +62,8 @@ namespace MeridianConnectLib.Mappers
                  Rows<PayEvnt0003EmpDeductionItemView>(c, "select * from payee_deduction where PayeeId = @payee order by Id", new { payee }))).ToList()));
 
         protected (PAYEVNT0004, List<PAYEVNTEMP0004>) ReadPayEvnt0004(int id, bool isUpdate) => Query(c =>
-            (SbrUtilsPAYEVNT0004.GeneratePayEvntPayloadDb(c.QuerySingle<PayEvnt0004View>(PayEvent, new { id }), isUpdate),
+            c.QuerySingleOrDefault<PayEvnt0004View>(PayEvent, new { id }) is not PayEvnt0004View payer ? default :
+            (SbrUtilsPAYEVNT0004.GeneratePayEvntPayloadDb(payer, isUpdate),
              c.Query<int>(PayeeIds, new { id }).Select(payee => SbrUtilsPAYEVNT0004.GeneratePayEvntEmpPayloadDb(
                  c.QuerySingle<PayEvnt0004EmpView>(Payee, new { payee }),
                  Rows<PayEvnt0004EmpDeductionItemView>(c, "select * from payee_deduction where PayeeId = @payee order by Id", new { payee }),
@@ -76,10 +81,12 @@ namespace MeridianConnectLib.Mappers
 
         /// <summary>
         /// The SuperChoice payload: the PAYEVNT record followed by its PAYEVNTEMP records in one
-        /// payrollReportingRequest element.
+        /// payrollReportingRequest element; empty without a pay event.
         /// </summary>
         protected static string SuperChoicePayload<TPayEvnt, TPayEvntEmp>((TPayEvnt payEvnt, List<TPayEvntEmp> payees) records)
         {
+            if (records.payEvnt == null)
+                return "";
             var ns = new XmlSerializerNamespaces();
             ns.Add("", "");
             return "<payrollReportingRequest>\n"
@@ -89,10 +96,10 @@ namespace MeridianConnectLib.Mappers
         }
 
         /// <summary>
-        /// The AAG payload: the same records as JSON, with the software that lodges them.
+        /// The AAG payload: the same records as JSON, with the software that lodges them; empty without a pay event.
         /// </summary>
         protected string AagPayload<TPayEvnt, TPayEvntEmp>(int id, (TPayEvnt payEvnt, List<TPayEvntEmp> payees) records, string bmsName, string bmsVersion, string bmsVendor, string productId, string softwareSubscriptionId) =>
-            JsonConvert.SerializeObject(new BatchLodgeRequest<TPayEvnt, TPayEvntEmp>
+            records.payEvnt == null ? "" : JsonConvert.SerializeObject(new BatchLodgeRequest<TPayEvnt, TPayEvntEmp>
             {
                 ServiceType = GetSbrHeaderById(id).ServiceType.Trim(), ProductId = productId, SoftwareSubscriptionId = softwareSubscriptionId,
                 BmsName = bmsName, BmsVersion = bmsVersion, BmsVendor = bmsVendor, PayEvnt = records.payEvnt, PayEvntEmps = records.payees
