@@ -38,21 +38,6 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
 
     McsExitCodes Aag(SuperChoiceParameters p) => new AagWorkflow(p) { progLogs = logs.Add }.ProcessRequest();
 
-    public class HeaderState
-    {
-        public int Status { get; set; }
-        public string ReceiptId { get; set; }
-        public string Message { get; set; }
-        public string Payload { get; set; }
-        public string StpResponse { get; set; }
-    }
-
-    HeaderState Header(DbTypeEnum t, int id)
-    {
-        using var c = fx.Db.Open(t);
-        return c.QuerySingle<HeaderState>("select h.Status, h.ReceiptId, h.Message, h.Payload, e.StpResponse from sbr_header h join pay_event e on e.Id = h.PayEventId where h.Id = @id", new { id });
-    }
-
     int NewHeader(DbTypeEnum t, string serviceType, bool withPayee)
     {
         using var c = fx.Db.Open(t);
@@ -87,7 +72,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     {
         var id = NewHeader(t, serviceType, withPayee: true);
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, t, id)));
-        var sent = Header(t, id);
+        var sent = fx.Db.Header(t, id);
         Assert.Equal((int)SbrHeaderStatus.SENTTOGATEWAY, sent.Status);
         Assert.NotNull(sent.ReceiptId);
         Assert.Equal("1 payee records received by payrollReporting", sent.Message);
@@ -95,7 +80,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         Assert.Equal("PAYEVNT RECEIVED 1 payee records received by payrollReporting", sent.StpResponse);
 
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, t, id)));
-        var result = Header(t, id);
+        var result = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SUCCESS, sent.ReceiptId, sent.Payload), (result.Status, result.ReceiptId, result.Payload));
         Assert.Equal("PAYEVNT SUCCESSFUL 1 payee records lodged with the ATO", result.StpResponse);
     }
@@ -105,7 +90,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     {
         var id = fx.Db.MeridianRows.Header0004U;
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, id)));
-        var header = Header(DbTypeEnum.Meridian, id);
+        var header = fx.Db.Header(DbTypeEnum.Meridian, id);
         Assert.Equal("2 payee records received by payrollReportingUpdate", header.Message);
         Assert.Null(XElement.Parse(header.Payload).Element("PAYEVNT0004").Element("Rp").Element("Payroll").Element("IncomeTaxAndRemuneration"));
     }
@@ -119,7 +104,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         var file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xml");
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, t, id, fileName: file)));
         Assert.Equal("E9", XElement.Parse(File.ReadAllText(file)).Element("PAYEVNTEMP0003").Element("Payee").Element("Identifiers").Element("EmploymentPayrollNumberId").Value);
-        var header = Header(t, id);
+        var header = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.EXPORTED, File.ReadAllText(file), payEventMessage), (header.Status, header.Payload, header.StpResponse));
         File.Delete(file);
     }
@@ -129,13 +114,13 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     {
         var unreadable = NewHeader(DbTypeEnum.WageEasy, "PAYEVNT0003", withPayee: false);
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.WageEasy, unreadable)));
-        var header = Header(DbTypeEnum.WageEasy, unreadable);
+        var header = fx.Db.Header(DbTypeEnum.WageEasy, unreadable);
         Assert.Equal((int)SbrHeaderStatus.ERROR, header.Status);
         Assert.Equal("The payload could not be read: no PAYEVNTEMP record", header.Message);
 
         var unknownMessage = fx.Db.MeridianRows.HeaderSent0003;
         Assert.Equal(McsExitCodes.UnknownError, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, unknownMessage)));
-        Assert.Equal(((int)SbrHeaderStatus.ERROR, "Not Found"), (Header(DbTypeEnum.Meridian, unknownMessage).Status, Header(DbTypeEnum.Meridian, unknownMessage).Message));
+        Assert.Equal(((int)SbrHeaderStatus.ERROR, "Not Found"), (fx.Db.Header(DbTypeEnum.Meridian, unknownMessage).Status, fx.Db.Header(DbTypeEnum.Meridian, unknownMessage).Message));
         Assert.Single(logs);
 
         Assert.Equal(McsExitCodes.InvalidParamsError, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, 99999)));
@@ -187,13 +172,13 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     {
         var id = NewHeader(t, serviceType, withPayee: true);
         Assert.Equal(McsExitCodes.Success, Aag(Params(SbrGateway.AAG, t, id)));
-        var lodged = Header(t, id);
+        var lodged = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SENTTOGATEWAY, "Submission Initiated"), (lodged.Status, lodged.Message));
         Assert.True(Guid.TryParse(lodged.ReceiptId, out _));
         Assert.Contains("\"ServiceType\":\"" + serviceType + "\"", lodged.Payload);
 
         Assert.Equal(McsExitCodes.Success, Aag(Params(SbrGateway.AAG, t, id)));
-        var result = Header(t, id);
+        var result = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SUCCESS, lodged.ReceiptId, lodged.Payload), (result.Status, result.ReceiptId, result.Payload));
         Assert.Equal("PAYEVNT Success 1 payee records lodged with the ATO", result.StpResponse);
         Assert.Empty(logs);

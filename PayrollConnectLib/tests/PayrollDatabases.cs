@@ -72,6 +72,26 @@ public sealed class PayrollDatabases : IDisposable
         return connection;
     }
 
+    public class HeaderState
+    {
+        public int Status { get; set; }
+        public string ReceiptId { get; set; }
+        public string Payload { get; set; }
+        public string Response { get; set; }
+        public string Message { get; set; }
+        public string DetailedMessage { get; set; }
+        public string StpResponse { get; set; }
+    }
+
+    /// <summary>
+    /// What the saves wrote: the header's columns and its pay event's STP response.
+    /// </summary>
+    public HeaderState Header(DbTypeEnum dbType, int id)
+    {
+        using var c = Open(dbType);
+        return c.QuerySingle<HeaderState>("select h.*, e.StpResponse from sbr_header h join pay_event e on e.Id = h.PayEventId where h.Id = @id", new { id });
+    }
+
     public Seeded Rows(DbTypeEnum dbType) => dbType == DbTypeEnum.Meridian ? MeridianRows : WageEasyRows;
 
     static int Insert(DbConnection c, string table, object row)

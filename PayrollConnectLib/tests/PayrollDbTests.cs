@@ -28,23 +28,6 @@ public class PayrollDbTests : IClassFixture<PayrollDatabases>
     AagMapper0003 Aag0003(DbTypeEnum t) => t == DbTypeEnum.Meridian ? new AagController0003(db.Meridian) : new WeAagController0003(db.WageEasy);
     AagMapper0004 Aag0004(DbTypeEnum t) => t == DbTypeEnum.Meridian ? new AagController0004(db.Meridian) : new WeAagController0004(db.WageEasy);
 
-    public class HeaderState
-    {
-        public int Status { get; set; }
-        public string ReceiptId { get; set; }
-        public string Payload { get; set; }
-        public string Response { get; set; }
-        public string Message { get; set; }
-        public string DetailedMessage { get; set; }
-        public string StpResponse { get; set; }
-    }
-
-    HeaderState HeaderRow(DbTypeEnum t, int id)
-    {
-        using var c = db.Open(t);
-        return c.QuerySingle<HeaderState>("select h.*, e.StpResponse from sbr_header h join pay_event e on e.Id = h.PayEventId where h.Id = @id", new { id });
-    }
-
     [Theory]
     [InlineData(DbTypeEnum.Meridian)]
     [InlineData(DbTypeEnum.WageEasy)]
@@ -130,21 +113,21 @@ public class PayrollDbTests : IClassFixture<PayrollDatabases>
         var id = db.Rows(t).Header0003;
         var store = SuperChoice0003(t);
         store.SaveResponseToSbrHeader(id, new payrollReportingResponse { messageId = "M-9", messageStatus = messageStatus.RECEIVED, statusDescription = "Accepted" }, "<payload/>");
-        var row = HeaderRow(t, id);
+        var row = db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SENTTOGATEWAY, "M-9", "<payload/>", "Accepted"), (row.Status, row.ReceiptId, row.Payload, row.Message));
         Assert.Contains("<messageStatus>RECEIVED</messageStatus>", row.Response);
 
         store.SaveResponseToSbrHeader(id, new payrollReportingResponse { messageStatus = messageStatus.SUCCESSFUL }, "");
-        row = HeaderRow(t, id);
+        row = db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SUCCESS, "M-9", "<payload/>"), (row.Status, row.ReceiptId, row.Payload));
 
         store.SaveResponseToPayEvent(id, new payrollReportingResponse { messageStatus = messageStatus.SUCCESSFUL, statusDescription = "Lodged" });
-        Assert.Equal("PAYEVNT SUCCESSFUL Lodged", HeaderRow(t, id).StpResponse);
+        Assert.Equal("PAYEVNT SUCCESSFUL Lodged", db.Header(t, id).StpResponse);
         store.SavePayEvntExportMsgToPayEvent(id, "PAYEVNT EXPORTED");
-        Assert.Equal("PAYEVNT EXPORTED", HeaderRow(t, id).StpResponse);
+        Assert.Equal("PAYEVNT EXPORTED", db.Header(t, id).StpResponse);
 
         store.SaveExceptionToSbrHeader(id, "Bad Request", "details", "<other/>");
-        row = HeaderRow(t, id);
+        row = db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.ERROR, "Bad Request", "details", "<other/>"), (row.Status, row.Message, row.DetailedMessage, row.Payload));
     }
 
@@ -156,15 +139,15 @@ public class PayrollDbTests : IClassFixture<PayrollDatabases>
         var id = db.Rows(t).Header0004U;
         var store = Aag0004(t);
         store.SaveResponseToSbrHeader(id, AagEnums.AagPayloadStatus.AwaitingResponse, "Submission Initiated", "Submission Initiated", "{\"a\":1}", "{\"result\":\"Success\"}", "REQ-1");
-        var row = HeaderRow(t, id);
+        var row = db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SENTTOGATEWAY, "REQ-1", "{\"a\":1}", "{\"result\":\"Success\"}"), (row.Status, row.ReceiptId, row.Payload, row.Response));
 
         store.SaveResponseToSbrHeader(id, AagEnums.AagPayloadStatus.Failed, "Rejected", "Rejected", null, "{}", null);
-        row = HeaderRow(t, id);
+        row = db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.FAILED, "REQ-1", "{\"a\":1}", "Rejected"), (row.Status, row.ReceiptId, row.Payload, row.Message));
 
         Aag0003(t).SaveResponseToPayEvent(id, new BatchLodgeQueryResult(new BatchLodgeQueryResponse { Status = "Failed", Message = "CMN.ATO.GEN.001" }));
-        Assert.Equal("PAYEVNT Failed CMN.ATO.GEN.001", HeaderRow(t, id).StpResponse);
+        Assert.Equal("PAYEVNT Failed CMN.ATO.GEN.001", db.Header(t, id).StpResponse);
     }
 
     [Fact]

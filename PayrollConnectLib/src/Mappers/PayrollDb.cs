@@ -87,12 +87,15 @@ namespace MeridianConnectLib.Mappers
         {
             if (records.payEvnt == null)
                 return "";
+            return "<payrollReportingRequest>\n" + Xml(records.payEvnt) + "\n"
+                + string.Concat(records.payees.Select(p => Xml(p) + "\n")) + "</payrollReportingRequest>";
+        }
+
+        static string Xml<T>(T record)
+        {
             var ns = new XmlSerializerNamespaces();
             ns.Add("", "");
-            return "<payrollReportingRequest>\n"
-                + SbrUtils.SerializeToString(typeof(TPayEvnt), records.payEvnt, ns) + "\n"
-                + string.Concat(records.payees.Select(p => SbrUtils.SerializeToString(typeof(TPayEvntEmp), p, ns) + "\n"))
-                + "</payrollReportingRequest>";
+            return SbrUtils.SerializeToString(typeof(T), record, ns);
         }
 
         /// <summary>
@@ -116,13 +119,8 @@ namespace MeridianConnectLib.Mappers
             [messageStatus.ERROR] = SbrHeaderStatus.ERROR, [messageStatus.REPORTEXPORTED] = SbrHeaderStatus.EXPORTED
         };
 
-        public void SaveResponseToSbrHeader(int id, payrollReportingResponse response, string payload)
-        {
-            var ns = new XmlSerializerNamespaces();
-            ns.Add("", "");
-            SaveResponse(id, superChoiceStatus[response.messageStatus], response.statusDescription, null, payload,
-                SbrUtils.SerializeToString(typeof(payrollReportingResponse), response, ns), response.messageId);
-        }
+        public void SaveResponseToSbrHeader(int id, payrollReportingResponse response, string payload) =>
+            SaveResponse(id, superChoiceStatus[response.messageStatus], response.statusDescription, null, payload, Xml(response), response.messageId);
 
         static readonly Dictionary<AagEnums.AagPayloadStatus, SbrHeaderStatus> aagStatus = new()
         {
