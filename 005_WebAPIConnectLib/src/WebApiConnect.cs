@@ -775,8 +775,9 @@ namespace WebAPIConnectLib
             try
             {
                 var result = client.PostAsJsonAsync("api/LookupList/", lookupViewList);
+                result.ContinueWith((posted, posting) => ((HttpClient)posting).Dispose(), client);
             }
-            finally { client.Dispose(); client = null; }
+            finally { client = null; }
         }
         public WebUtils.Utils.PagedObject<LookupView> GetLookups()
         {
@@ -870,7 +871,7 @@ namespace WebAPIConnectLib
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
                 return null;
-            var strLiveDetails = await response.Content.ReadAsAsync<string>();
+            var strLiveDetails = await response.Content.ReadAsStringAsync();
             return strLiveDetails;
         }
 
@@ -1265,8 +1266,9 @@ namespace WebAPIConnectLib
             try
             {
                 var result = client.PostAsJsonAsync("api/LeaveReasons/", leaveReasonViewList);
+                result.ContinueWith((posted, posting) => ((HttpClient)posting).Dispose(), client);
             }
-            finally { client.Dispose(); client = null; }
+            finally { client = null; }
         }
         public WebUtils.Utils.PagedObject<LeaveReasonView> GetLeaveReasons()
         {

@@ -197,6 +197,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
+    public void W10_LookupListPostedInTheBackground_ArrivesAtTheServer()
+    {
+        var type = "T" + tag;
+        api.PostLookupViewListHttpResponseAsync(new List<LookupView> { new LookupView { Type = type, Code = "C" } });
+        Assert.True(System.Threading.SpinWait.SpinUntil(() => api.GetLookup(type, "C") != null, TimeSpan.FromSeconds(10)));
+    }
+
+    [Fact]
     public void W11_ServiceInfo()
     {
         api.PostServiceInfoViewListHttpResponse(new List<ServiceInfoView>
@@ -236,6 +244,13 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
         api.PostEmpLeaveBalancesListHttpResponse(new List<EmployeeLeaveForecastView> { new EmployeeLeaveForecastView { EmployeeCode = "A" + tag }, new EmployeeLeaveForecastView { EmployeeCode = "A" + tag } });
         Assert.Equal(2, api.GetEmpLeaveBalances("A" + tag).Count);
         Assert.Empty(errors);
+    }
+
+    [Fact]
+    public void W12_LiveEmployeeDetails_ReadAsTheEmployeesJsonText()
+    {
+        api.PostEmployeeListHttpResponse(new List<EmployeeView> { new EmployeeView { EmployeeCode = "L" + tag } });
+        Assert.Contains("\"L" + tag + "\"", api.GetLiveEmployeeDetails("L" + tag).Result);
     }
 
     [Fact]
@@ -314,6 +329,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
         api.PostPayFrequencyViewListHttpResponse(new List<PayFrequencyView> { new PayFrequencyView(), new PayFrequencyView() });
         Assert.True(api.GetPayFrequencyList().Count >= 2);
         Assert.Empty(errors);
+    }
+
+    [Fact]
+    public void W18_LeaveReasonListPostedInTheBackground_ArrivesAtTheServer()
+    {
+        var id = new Random().Next(1000000, int.MaxValue);
+        api.PostLeaveReasonViewListHttpResponseAsync(new List<LeaveReasonView> { new LeaveReasonView { LeaveReasonId = id } });
+        Assert.True(System.Threading.SpinWait.SpinUntil(() => api.GetLeaveReasons().Items.Any(r => r.LeaveReasonId == id), TimeSpan.FromSeconds(10)));
     }
 
     [Fact]
