@@ -12,8 +12,9 @@ su postgres -c "psql -tAc \"select 1 from pg_roles where rolname = 'payroll'\"" 
 dotnet build Payroll.slnx
 dotnet test Payroll.slnx --no-build
 
-# The Visual Basic tray (net48) runs its tests with xunit's console runner under Mono and Xvfb.
+# The Visual Basic tray (net48) runs its tests with xunit's console runner under Mono and Xvfb, on
+# the libgdiplus with Cairo text that 001_DataLoaderServiceTray/libgdiplus-cairo.sh builds.
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 (cd 001_DataLoaderServiceTray/tests/bin/Debug/net48 &&
-  MONO_IOMAP=all xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
+  MONO_CONFIG=/opt/libgdiplus-cairo/mono-config MONO_IOMAP=all xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
     DataLoaderServiceTray.Tests.dll -noshadow -parallel none)

@@ -10,6 +10,7 @@ Public Class TrayTests
 
     Private ReadOnly _Server As TalvoLioServer
     Private ReadOnly _Dir As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ReadOnly _Messages As New List(Of String)
 
     Public Sub New(server As TalvoLioServer)
         _Server = server
@@ -44,6 +45,68 @@ Public Class TrayTests
     Private Shared Function Field(Of T)(owner As Object, name As String) As T
         Return CType(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
     End Function
+
+    ''' <summary>
+    ''' Clicks the gear of the status window as the user does. While Settings is open as a dialog, act
+    ''' runs once its controls are built, and each message box is closed, its caption and texts kept
+    ''' in _Messages. Returns when the dialog has closed, having disposed the forms it saw (Mono's
+    ''' finalizer of an undisposed dialog fails on its owner's finalized fonts); a failure in act closes
+    ''' Settings and is thrown here.
+    ''' </summary>
+    Private Sub WithSettings(status As StatusPopup, act As Action(Of SettingsPopup))
+        Dim failure As Exception = Nothing
+        Dim acted As Boolean = False
+        Dim seen As New List(Of Form)
+        Dim until As Date = Date.Now.AddSeconds(20)
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick,
+                Sub()
+                    Dim box As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                    If box IsNot Nothing Then
+                        _Messages.Add(box.Text & " " & String.Join(" ", box.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).Where(Function(f) f.FieldType Is GetType(String)).Select(Function(f) f.GetValue(box))))
+                        seen.Add(box)
+                        box.Close()
+                        Return
+                    End If
+                    Dim settings As SettingsPopup = Application.OpenForms.OfType(Of SettingsPopup).FirstOrDefault()
+                    If settings Is Nothing OrElse acted Then Return
+                    If settings.Controls.OfType(Of Button).Any() Then
+                        acted = True
+                        seen.Add(settings)
+                        ' Posted rather than run here: Mono fires no tick while a tick is still running,
+                        ' so a message box that act opens is closed by a later tick.
+                        settings.BeginInvoke(New MethodInvoker(
+                            Sub()
+                                Try
+                                    act(settings)
+                                Catch ex As Exception
+                                    failure = ex
+                                    settings.Close()
+                                End Try
+                            End Sub))
+                    ElseIf Date.Now > until Then
+                        acted = True
+                        settings.Close()
+                    End If
+                End Sub
+            timer.Start()
+            Dim gear As PictureBox = status.Controls.OfType(Of PictureBox).Single(Function(p) p.Cursor Is Cursors.Hand)
+            GetType(Control).GetMethod("OnMouseClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(gear, {New MouseEventArgs(MouseButtons.Left, 1, 8, 8, 0)})
+        End Using
+        For Each form As Form In Enumerable.Reverse(seen)
+            form.Dispose()
+        Next
+        If failure IsNot Nothing Then Throw New Exception("In Settings: " & failure.Message, failure)
+        Assert.True(acted, "Settings did not open")
+    End Sub
+
+    Private Shared Function Texts(settings As SettingsPopup) As String()
+        Return settings.Controls.Cast(Of Control).Select(Function(c) c.Text).ToArray()
+    End Function
+
+    Private Shared Sub Click(settings As SettingsPopup, button As String)
+        settings.Controls.OfType(Of Button).Single(Function(b) b.Text = button).PerformClick()
+    End Sub
 
     Private Sub MakePortableAndRunning()
         Configuration.Write("Portable", "True")
@@ -117,5 +180,116 @@ Public Class TrayTests
         Assert.True(MachineInfo.IsTokenValid())
         Configuration.Write("WsUrl", "http://127.0.0.1:1/talvolio/")
         Assert.False(MachineInfo.IsTokenValid())
+    End Sub
+
+    <Fact>
+    Public Sub T3_Settings_ShowsTheTokenAndTheServerVersion_UpToDateOrTheDownloadLink()
+        MachineInfo.SetToken("registered")
+        Dim status As StatusPopup = OpenStatus()
+        WithSettings(status,
+            Sub(settings)
+                Assert.Equal("registered", settings.Controls.OfType(Of TextBox).First().Text)
+                Assert.Contains("Your version: 1.0.0.0.", Texts(settings))
+                Assert.Contains("Server version: 1.0.0.", Texts(settings))
+                Assert.Contains("DataLoader is up-to-date!", Texts(settings))
+                Click(settings, "Cancel")
+            End Sub)
+
+        Using newer As New TalvoLioServer("1.2")
+            Configuration.Write("WsUrl", newer.Url)
+            WithSettings(status,
+                Sub(settings)
+                    Assert.Contains("Server version: 1.2.", Texts(settings))
+                    Assert.Contains("Download the most recent version.", Texts(settings))
+                    Click(settings, "Cancel")
+                End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub T3_Settings_ServerUnreachable_VersionUnknownWithTheError()
+        Configuration.Write("WsUrl", "http://127.0.0.1:1/talvolio/")
+        WithSettings(OpenStatus(),
+            Sub(settings)
+                Assert.Contains("Server version is: unknown.", Texts(settings))
+                Assert.DoesNotContain("DataLoader is up-to-date!", Texts(settings))
+                Assert.Contains(Texts(settings), Function(t) t.Contains("refused"))
+                Click(settings, "Cancel")
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub T4_Save_StoresProxyAndAutoUpdate_AnAcceptedTokenIsStoredAndTheStatusRefreshed()
+        MakePortableAndRunning()
+        Dim status As StatusPopup = OpenStatus()
+        Dim closed As Boolean = False
+        Dim port As String = New Uri(_Server.Url).Port.ToString()
+        WithSettings(status,
+            Sub(settings)
+                AddHandler settings.FormClosed, Sub() closed = True
+                Dim boxes As TextBox() = settings.Controls.OfType(Of TextBox).ToArray()
+                boxes(0).Text = "registered"
+                boxes(1).Text = "127.0.0.1"
+                settings.Controls.OfType(Of NumericUpDown).Single().Value = CDec(port)
+                boxes(2).Text = "user"
+                boxes(3).Text = "pass"
+                settings.Controls.OfType(Of CheckBox).Single().Checked = True
+                Click(settings, "Save")
+            End Sub)
+
+        Assert.True(closed)
+        Assert.Empty(_Messages)
+        Assert.Equal({"127.0.0.1", port, "user", "pass"}, {Configuration.ProxyUrl, Configuration.ProxyPort, Configuration.ProxyUsername, Configuration.ProxyPassword})
+        Assert.True(Configuration.AutoUpdate)
+        Assert.Equal("registered", MachineInfo.GetToken())
+        Assert.Equal("True", Configuration.Read("TokenValid"))
+        Assert.Equal("Running", Field(Of Label)(status, "_ServiceStatusValue").Text)
+    End Sub
+
+    <Fact>
+    Public Sub T4_Save_ARefusedTokenGivesTheMessageBox_ThePreviousTokenStaysAndTheWindowStaysOpen()
+        MachineInfo.SetToken("registered")
+        WithSettings(OpenStatus(),
+            Sub(settings)
+                settings.Controls.OfType(Of TextBox).First().Text = "unknown"
+                Click(settings, "Save")
+                Assert.Contains(_Messages, Function(m) m.StartsWith("The token is not valid"))
+                Assert.Equal("registered", MachineInfo.GetToken())
+                Assert.True(settings.Visible)
+                settings.Close()
+            End Sub)
+        Assert.Equal("", Configuration.Read("TokenValid"))
+    End Sub
+
+    <Fact>
+    Public Sub T4_Save_AChangedProxyOutsidePortableMode_GivesTheRestartNoticeAndCloses()
+        Dim closed As Boolean = False
+        WithSettings(OpenStatus(),
+            Sub(settings)
+                AddHandler settings.FormClosed, Sub() closed = True
+                settings.Controls.OfType(Of TextBox).ToArray()(2).Text = "user"
+                Click(settings, "Save")
+            End Sub)
+        Assert.True(closed)
+        Assert.Contains(_Messages, Function(m) m.Contains("You must restart the DataLoader service"))
+        Assert.Equal("user", Configuration.ProxyUsername)
+    End Sub
+
+    <Fact>
+    Public Sub T5_Cancel_ClosesSettingsAndStoresNothing()
+        MachineInfo.SetToken("registered")
+        Dim before As String = IO.File.ReadAllText(Configuration.SETTINGS_FILE_PATH)
+        Dim closed As Boolean = False
+        WithSettings(OpenStatus(),
+            Sub(settings)
+                AddHandler settings.FormClosed, Sub() closed = True
+                For Each box As TextBox In settings.Controls.OfType(Of TextBox)
+                    box.Text = "changed"
+                Next
+                settings.Controls.OfType(Of CheckBox).Single().Checked = True
+                Click(settings, "Cancel")
+            End Sub)
+        Assert.True(closed)
+        Assert.Equal(before, IO.File.ReadAllText(Configuration.SETTINGS_FILE_PATH))
     End Sub
 End Class
