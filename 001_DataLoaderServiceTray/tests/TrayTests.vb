@@ -86,6 +86,7 @@ Public Class TrayTests
                             End Sub))
                     ElseIf Date.Now > until Then
                         acted = True
+                        failure = New TimeoutException("Settings built no controls in 20 s")
                         settings.Close()
                     End If
                 End Sub
