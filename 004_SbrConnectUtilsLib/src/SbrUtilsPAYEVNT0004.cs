@@ -313,7 +313,7 @@ namespace SbrConnectUtilsLib
                     employeeTerminationPayment[li++] = new EmploymentTerminationPayment
                     {
                         IncomeTaxPayAsYouGoWithholdingTypeC = ie.EtpCode, // Not Required
-                        IncomeD = (DateTime) ie.PayeeEtpPaymentDate, // Not Required
+                        IncomeD = ie.PayeeEtpPaymentDate.GetValueOrDefault(), // Not Required
                         IncomeTaxFreeA = ie.PayeeTerminationPaymentTaxFreeComponent, // Not Required
                         IncomeTaxFreeASpecified = ie.PayeeTerminationPaymentTaxFreeComponent != null, // Not Required
                         IncomeTaxableA = ie.PayeeTerminationPaymentTaxableComponent, // Not Required

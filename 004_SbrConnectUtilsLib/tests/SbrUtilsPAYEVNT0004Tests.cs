@@ -86,6 +86,7 @@ public class SbrUtilsPAYEVNT0004Tests
         stream.PayEvnt0004EmpSalarySacrificeViewList.Add(new PayEvnt0004EmpSalarySacrificeView { SalarySacrificeTypeCode = "S", SalarySacrificeAmount = 50M });
         stream.PayEvnt0004EmpLumpSumPaymentViewList.Add(new PayEvnt0004EmpLumpSumPaymentView { LumpSumTypeCode = "E", LumpSumFY = 2025, LumpSumPaymentAmount = 10.555M });
         stream.PayEvnt0004EmpEtpViewList.Add(new PayEvnt0004EmpEtpView { EtpCode = "R", PayeeEtpPaymentDate = new DateTime(2026, 7, 9), PayeeTotalEtpPaygwAmount = 5.555M });
+        stream.PayEvnt0004EmpEtpViewList.Add(new PayEvnt0004EmpEtpView { EtpCode = "O", PayeeTotalEtpPaygwAmount = 1M });
         var other = new PayEvnt0004EmpIncomeStreamItem();
         other.PayEvnt0004EmpIncomeStreamView.IncomeStreamTypeCode = "FEI";
         other.PayEvnt0004EmpIncomeStreamView.CountryCode = "nz";
@@ -111,6 +112,8 @@ public class SbrUtilsPAYEVNT0004Tests
         Assert.Equal(10.56M, saw.LumpSumCollection[0].PaymentsA);
         Assert.Equal(5.56M, saw.EmploymentTerminationPaymentCollection[0].IncomePayAsYouGoWithholdingA);
         Assert.False(saw.EmploymentTerminationPaymentCollection[0].IncomeTaxableASpecified);
+        Assert.Equal(new DateTime(2026, 7, 9), saw.EmploymentTerminationPaymentCollection[0].IncomeD);
+        Assert.Equal("O", saw.EmploymentTerminationPaymentCollection[1].IncomeTaxPayAsYouGoWithholdingTypeC);
         Assert.Equal("nz", period.RemunerationCollection[1].AddressDetailsCountryC);
         Assert.Null(period.RemunerationCollection[1].PaidLeaveCollection);
         Assert.Equal(1.24M, Assert.Single(period.DeductionCollection).RemunerationA);
