@@ -256,7 +256,7 @@ namespace SbrConnectLib
                     batchLodgeResult.ErrorMessage = "Unknown payload returned";
                     batchLodgeResult.ResponsePayload = responseContent;
                     batchLodgeResult.SuccessfulInteraction = false;
-                    batchLodgeResult.Status = AagEnums.AagPayloadStatus.Success;
+                    batchLodgeResult.Status = AagEnums.AagPayloadStatus.ErrorResponse;
                 }
             }
             return batchLodgeResult;

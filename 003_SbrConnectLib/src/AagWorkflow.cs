@@ -98,7 +98,7 @@ namespace SbrConnectLib
         private static SuperChoiceServiceTypes GetSuperChoiceServiceType(SbrHeader sbrheaderrec) =>
             (SbrHeaderStatus)Enum.ToObject(typeof(SbrHeaderStatus), sbrheaderrec.Status) switch
             {
-                SbrHeaderStatus.SEND => (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U") ? SuperChoiceServiceTypes.SubmitUpdate : SuperChoiceServiceTypes.SubmitReport,
+                SbrHeaderStatus.SEND => (sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0003U" || sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0004U") ? SuperChoiceServiceTypes.SubmitUpdate : SuperChoiceServiceTypes.SubmitReport,
                 SbrHeaderStatus.SENTTOGATEWAY or SbrHeaderStatus.RECEIVED => SuperChoiceServiceTypes.GetResult,
                 _ => SuperChoiceServiceTypes.Unknown,
             };

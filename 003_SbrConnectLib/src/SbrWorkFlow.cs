@@ -70,7 +70,7 @@ namespace SbrConnectLib
                             PayrollDatabaseName = dbItem.DbName,
                             PayrollServerName = dbItem.DbServerName,
                             PayrollPassword = dbItem.DbPassword,
-                            PayrollUserName = dbItem.DbPassword,
+                            PayrollUserName = dbItem.DbUserName,
                             CommonDatabaseName = dbItem.CommonDbName,
                             CommonUserName = dbItem.CommonDbUserName,
                             CommonPassword = dbItem.CommonDbPassword,
@@ -235,7 +235,8 @@ namespace SbrConnectLib
                                 else if (sbrConnection.ConnectionStatus == (int)SbrStatusEnum.Success)
                                     outstandingSbr.Status = (int)SbrStatusEnum.Success;
 
-                                outstandingSbr.Response = sbrConnection.Response;
+                                if (sbrConnection.ConnectionStatus != (int)SbrStatusEnum.ConnectionFailed)
+                                    outstandingSbr.Response = sbrConnection.Response;
                                 outstandingSbr.DetailedResponse = sbrConnection.DetailedResponse;
                                 outstandingSbr.StatusDate = DateTime.Now;
 
@@ -415,7 +416,8 @@ namespace SbrConnectLib
                                     else if (sbrConnection.ConnectionStatus == (int)SbrStatusEnum.Success)
                                         outstandingSbr.Status = (int)SbrStatusEnum.Success;
 
-                                    outstandingSbr.Response = sbrConnection.Response;
+                                    if (sbrConnection.ConnectionStatus != (int)SbrStatusEnum.ConnectionFailed)
+                                        outstandingSbr.Response = sbrConnection.Response;
                                     outstandingSbr.DetailedResponse = sbrConnection.DetailedResponse;
                                     outstandingSbr.StatusDate = DateTime.Now;
 
@@ -841,7 +843,7 @@ namespace SbrConnectLib
                 TaxOffsetClaimDependantSpouseIndicator = tfnd0003TfnDecDetails.TaxOffsetClaimDependantSpouseIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.TaxOffsetClaimDependantSpouseIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.TaxOffsetClaimDependantSpouseIndicator.GetValueOrDefault(false)) } : null,
                 TaxOffsetClaimParentSpouseOrInvalidRelativeIndicator = tfnd0003TfnDecDetails.TaxOffsetClaimParentSpouseOrInvalidRelativeIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.TaxOffsetClaimParentSpouseOrInvalidRelativeIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.TaxOffsetClaimParentSpouseOrInvalidRelativeIndicator.GetValueOrDefault(false)) } : null,
                 StudentLoanHigherEducationLoanProgrammeIndicator = tfnd0003TfnDecDetails.StudentLoanHigherEducationLoanProgrammeIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanHigherEducationLoanProgrammeIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanHigherEducationLoanProgrammeIndicator.GetValueOrDefault(false)) } : null,
-                StudentLoanTradeSupportIndicator = tfnd0003TfnDecDetails.StudentLoanStudentFinancialSupplementSchemeIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanTradeSupportIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanStudentFinancialSupplementSchemeIndicator.GetValueOrDefault(false)) } : null,
+                StudentLoanTradeSupportIndicator = tfnd0003TfnDecDetails.StudentLoanTradeSupportIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanTradeSupportIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanTradeSupportIndicator.GetValueOrDefault(false)) } : null,
                 StudentLoanStudentStartupLoanIndicator = tfnd0003TfnDecDetails.StudentLoanStudentStartupLoanIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanStudentStartupLoanIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanStudentStartupLoanIndicator.GetValueOrDefault(false)) } : null,
                 StudentLoanStudentStartupLoanAbstudyIndicator = tfnd0003TfnDecDetails.StudentLoanStudentStartupLoanAbstudyIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanStudentStartupLoanAbstudyIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanStudentStartupLoanAbstudyIndicator.GetValueOrDefault(false)) } : null,
                 StudentLoanStudentFinancialSupplementSchemeIndicator = tfnd0003TfnDecDetails.StudentLoanStudentFinancialSupplementSchemeIndicator.HasValue ? new WebApiViewModels.ATO.Tfnd.StudentLoanStudentFinancialSupplementSchemeIndicator { contextRef = "RP", Value = trueOrFalseStringLc(tfnd0003TfnDecDetails.StudentLoanStudentFinancialSupplementSchemeIndicator.GetValueOrDefault(false)) } : null,

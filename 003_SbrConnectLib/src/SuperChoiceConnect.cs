@@ -55,6 +55,7 @@ namespace SbrConnectLib
 
             ServicePointManager.DefaultConnectionLimit = 5000;
 
+            ServicePointManager.ServerCertificateValidationCallback -= TrustAllCertificatesCallback;
             ServicePointManager.ServerCertificateValidationCallback += TrustAllCertificatesCallback;
             ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault;
 

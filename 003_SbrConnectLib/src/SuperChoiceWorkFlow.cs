@@ -98,7 +98,7 @@ namespace SbrConnectLib
             switch (stat)
             {
                 case SbrEnums.SbrHeaderStatus.SEND:
-                    if (sbrheaderrec.ServiceType == "PAYEVNT0003U" || sbrheaderrec.ServiceType == "PAYEVNT0004U")
+                    if (sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0003U" || sbrheaderrec.ServiceType.TrimEnd() == "PAYEVNT0004U")
                     {
                         return SuperChoiceServiceTypes.SubmitUpdate;
                     }
@@ -230,6 +230,8 @@ namespace SbrConnectLib
                         break;
                     case SuperChoiceServiceTypes.ExportXMLReport: // This is not a Gateway service - it just exports XML from SBR
                         McsExitCodes exportResult = ExportPayrollReport(payload, SuperChoiceParams.FileName);
+                        if (exportResult != McsExitCodes.Success)
+                            return exportResult;
                         
                         // create a respone with the REPORT EXPORTED status
                         var payrollResp = new payrollReportingResponse { messageStatus = messageStatus.REPORTEXPORTED };

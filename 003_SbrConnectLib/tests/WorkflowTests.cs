@@ -1,10 +1,15 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
+using System.Net;
 using System.Xml.Linq;
 using ClientServicesConfigLib;
 using Dapper;
+using Microsoft.AspNetCore.Builder;
+using Microsoft.AspNetCore.Http;
 using SbrConnectLib;
+using SbrConnectUtilsLib;
 using Xunit;
 using static WebApiViewModels.Utils.SbrEnums;
 
@@ -61,6 +66,9 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         refused.Password = "wrong";
         Assert.Equal(McsExitCodes.UnauthorisedError, SuperChoice(refused));
         Assert.Contains("Unauthorized", Assert.Single(logs));
+#pragma warning disable SYSLIB0014
+        Assert.Single(ServicePointManager.ServerCertificateValidationCallback.GetInvocationList());
+#pragma warning restore SYSLIB0014
     }
 
     [Theory]
@@ -93,6 +101,10 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         var header = fx.Db.Header(DbTypeEnum.Meridian, id);
         Assert.Equal("2 payee records received by payrollReportingUpdate", header.Message);
         Assert.Null(XElement.Parse(header.Payload).Element("PAYEVNT0004").Element("Rp").Element("Payroll").Element("IncomeTaxAndRemuneration"));
+
+        var padded = NewHeader(DbTypeEnum.WageEasy, "PAYEVNT0003U  ", withPayee: true);
+        Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.WageEasy, padded)));
+        Assert.Equal("1 payee records received by payrollReportingUpdate", fx.Db.Header(DbTypeEnum.WageEasy, padded).Message);
     }
 
     [Theory]
@@ -107,6 +119,10 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         var header = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.EXPORTED, File.ReadAllText(file), payEventMessage), (header.Status, header.Payload, header.StpResponse));
         File.Delete(file);
+
+        var unwritten = NewHeader(t, "PAYEVNT0003", withPayee: true);
+        Assert.Equal(McsExitCodes.ExportXMLReportError, SuperChoice(Params(SbrGateway.SC, t, unwritten, fileName: Path.Combine(file, "missing.xml"))));
+        Assert.Equal(((int)SbrHeaderStatus.ERROR, null), (fx.Db.Header(t, unwritten).Status, fx.Db.Header(t, unwritten).StpResponse));
     }
 
     [Fact]
@@ -168,6 +184,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     [InlineData(DbTypeEnum.Meridian, "PAYEVNT0004U")]
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0003U")]
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0004")]
+    [InlineData(DbTypeEnum.Meridian, "PAYEVNT0004U  ")]
     public void A3_A4_AagLodgeThenResult(DbTypeEnum t, string serviceType)
     {
         var id = NewHeader(t, serviceType, withPayee: true);
@@ -175,12 +192,24 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
         var lodged = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SENTTOGATEWAY, "Submission Initiated"), (lodged.Status, lodged.Message));
         Assert.True(Guid.TryParse(lodged.ReceiptId, out _));
-        Assert.Contains("\"ServiceType\":\"" + serviceType + "\"", lodged.Payload);
+        Assert.Contains("\"ServiceType\":\"" + serviceType.TrimEnd() + "\"", lodged.Payload);
+        Assert.Equal(serviceType.TrimEnd().EndsWith("U"), lodged.Payload.Contains("\"IncomeTaxAndRemuneration\":null"));
 
         Assert.Equal(McsExitCodes.Success, Aag(Params(SbrGateway.AAG, t, id)));
         var result = fx.Db.Header(t, id);
         Assert.Equal(((int)SbrHeaderStatus.SUCCESS, lodged.ReceiptId, lodged.Payload), (result.Status, result.ReceiptId, result.Payload));
         Assert.Equal("PAYEVNT Success 1 payee records lodged with the ATO", result.StpResponse);
         Assert.Empty(logs);
+    }
+
+    [Fact]
+    public void A3_AagLodge_AnUnknownReplyIsAnError()
+    {
+        var gateway = WebApplication.Create(new[] { "--urls", "http://127.0.0.1:0" });
+        gateway.MapPost("/batch-lodge", () => Results.Json(new { result = "Queued" }));
+        gateway.StartAsync().Wait();
+        var lodge = new AagConnect(gateway.Urls.First() + "/").DoLodge("{}", "token").Result;
+        gateway.StopAsync().Wait();
+        Assert.Equal((false, AagEnums.AagPayloadStatus.ErrorResponse, "Unknown payload returned"), (lodge.SuccessfulInteraction, lodge.Status, lodge.ErrorMessage));
     }
 }
