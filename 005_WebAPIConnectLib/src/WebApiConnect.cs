@@ -217,11 +217,15 @@ namespace WebAPIConnectLib
         public HttpStatusCode GetConnectApi()
         {
             var response = GetAsyncResponse("api/ConnectApi/");
+            if (response == null)
+                return HttpStatusCode.ServiceUnavailable;
             return HandleResponse(response);
         }
         public HttpStatusCode AuthenticateAmiUser()
         {
             var response = GetAsyncResponse("api/ConnectApi/AuthenticateAmiUser");
+            if (response == null)
+                return HttpStatusCode.ServiceUnavailable;
             return HandleResponse(response);
         }
         public HttpStatusCode PostChangeEmployeeViewHttpStatus(ChangeEmployeeView changeEmployeeView)
@@ -409,6 +413,7 @@ namespace WebAPIConnectLib
         {
             HttpClient client = GetClient();
                 var result = client.PostAsJsonAsync("api/WeChangeEmployeeStatusUpdate/", update).Result;
+                client.Dispose();
                 var apiResp = new WebApiResponse(result);
                 HandleResponse(apiResp.Response);
                 return apiResp;
@@ -439,6 +444,7 @@ namespace WebAPIConnectLib
         {
             HttpClient client = GetClient();
             var result = client.PostAsJsonAsync("api/LeavePlanning/", leavePlanningView).Result;
+            client.Dispose();
             var apiResp = new WebApiResponse(result);
             HandleResponse(apiResp.Response);
             return apiResp;
@@ -480,6 +486,7 @@ namespace WebAPIConnectLib
         {
             HttpClient client = GetClient();
             var result = client.PostAsJsonAsync("api/LeavePlanningStatusUpdate/", update).Result;
+            client.Dispose();
             var apiResp = new WebApiResponse(result);
             HandleResponse(apiResp.Response);
             return apiResp;
@@ -887,7 +894,7 @@ namespace WebAPIConnectLib
         }
         public LookupView GetTestLeaveReason(int timeoutSeconds)
         {
-            var response = GetAsyncResponse(String.Format("api/TestLeaveReasons"));
+            var response = GetAsyncResponse(String.Format("api/TestLeaveReasons"), timeoutSeconds);
             if (response == null)
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
@@ -1128,6 +1135,7 @@ namespace WebAPIConnectLib
         {
             HttpClient client = GetClient();
             var result = client.PutAsJsonAsync("api/Database", dbView).Result;
+            client.Dispose();
             return result;
         }
         public HttpResponseMessage GetSessionLogResponseMsg()
@@ -1153,11 +1161,11 @@ namespace WebAPIConnectLib
             }
             if (!String.IsNullOrEmpty(userName))
             {
-                queryString += "userName=" + userName + "&";
+                queryString += "userName=" + Uri.EscapeDataString(userName) + "&";
             }
             if (!String.IsNullOrEmpty(payrollDbToken))
             {
-                queryString += "payrollDbToken=" + payrollDbToken + "&";
+                queryString += "payrollDbToken=" + Uri.EscapeDataString(payrollDbToken) + "&";
             }                
             if (page != null)
             {

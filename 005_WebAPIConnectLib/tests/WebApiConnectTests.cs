@@ -50,6 +50,13 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
         Assert.Equal(HttpStatusCode.OK, api.AuthenticateAmiUser());
         Assert.Equal(HttpStatusCode.Unauthorized, server.Connect(errors, "wrong").GetConnectApi());
         Assert.Equal(new[] { "Error: Unauthorized" }, errors);
+
+        var noServer = new WebApiConnect("u", "p", "k", "http://127.0.0.1:1/");
+        var refused = new List<string>();
+        noServer.OnLogError += refused.Add;
+        Assert.Equal(HttpStatusCode.ServiceUnavailable, noServer.GetConnectApi());
+        Assert.Equal(HttpStatusCode.ServiceUnavailable, noServer.AuthenticateAmiUser());
+        Assert.Equal(2, refused.Count);
     }
 
     [Fact]
