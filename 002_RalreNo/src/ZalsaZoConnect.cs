@@ -156,7 +156,7 @@ namespace RalreNo
                 RemoteDirectoryInfo _directory = _session.ListDirectory(sftpContext.OutgoingFolder);
                 foreach (RemoteFileInfo _fileInfo in _directory.Files)
                 {
-                    if (_fileInfo.FullName.ToLower().Contains(".xml"))
+                    if (_fileInfo.FullName.ToLower().EndsWith(".xml"))
                     {
                         string[] _fileDetail = new string[2];
                         _fileDetail[0] = _fileInfo.Name;
