@@ -157,6 +157,25 @@ Public Class TrayTests
     End Sub
 
     <Fact>
+    Public Sub T2_RecentlyLoaded_AHalfWrittenLogOrAnEntryWithoutTypeOrDate_LeavesTheWindowOpen()
+        ' Both versions of the status window read the log the same way.
+        For Each open As Func(Of Form) In New Func(Of Form)() {Function() New StatusPopup(), Function() New DataLoaderServiceTray.StatusPopup()}
+            Dim logged As Func(Of String, String()) =
+                Function(xml)
+                    IO.File.WriteAllText(Path.Combine(_Dir, "log.xml"), xml)
+                    Dim popup As Form = open()
+                    popup.Show()
+                    WaitFor(Function() popup.Controls.Count > 0)
+                    Return Field(Of ListBox)(popup, "_LogList").Items.Cast(Of Object).Select(Function(i) CStr(i.Name)).ToArray()
+                End Function
+
+            Assert.Empty(logged("<log><entry><type>mysql</type><name>Sales</name><date>2026-12-01T10:00:00</date><status>ok</status></entry><entry><type>odbc</type><name>Half"))
+            Assert.Equal({"NoType"}, logged("<log><entry><name>NoType</name><date>2026-12-02T10:00:00</date><status>ok</status></entry>" &
+                "<entry><type>mysql</type><name>NoDate</name><status>ok</status></entry><entry><type>mysql</type><name>BadDate</name><date>yesterday</date><status>ok</status></entry></log>"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Settings_ReadBackAfterAWrite_ProxyAppliedToARequest()
         Configuration.ProxyUrl = "proxy.local"
         Configuration.ProxyPort = "8080"

@@ -35,12 +35,15 @@ Public Class SettingsPopup
         Me.MinimizeBox = False
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedSingle
 
-        Dim fontArray() As Byte = My.Resources.OpenSans_Regular
         ' AddMemoryFont needs this memory to stay allocated while any font from the collection is
-        ' in use. The pointer is therefore kept in a shared field and never released here.
-        _FontBuffer = Runtime.InteropServices.Marshal.AllocCoTaskMem(fontArray.Length)
-        Runtime.InteropServices.Marshal.Copy(fontArray, 0, _FontBuffer, fontArray.Length)
-        _Fonts.AddMemoryFont(_FontBuffer, fontArray.Length)
+        ' in use. The pointer is therefore kept in a shared field, filled by the first popup only,
+        ' and never released here.
+        If _FontBuffer = IntPtr.Zero Then
+            Dim fontArray() As Byte = My.Resources.OpenSans_Regular
+            _FontBuffer = Runtime.InteropServices.Marshal.AllocCoTaskMem(fontArray.Length)
+            Runtime.InteropServices.Marshal.Copy(fontArray, 0, _FontBuffer, fontArray.Length)
+            _Fonts.AddMemoryFont(_FontBuffer, fontArray.Length)
+        End If
         _OpenSansFont = _Fonts.Families(0)
     End Sub
 

@@ -196,8 +196,9 @@ Public Class StatusPopup
             Try
                 ' A 64-bit tray looks for "DataLoaderService64", a 32-bit one for
                 ' "DataLoaderService". A missing service or any other error counts as stopped.
-                Dim ctrl As New ServiceProcess.ServiceController("DataLoaderService" & If(Environment.Is64BitProcess, "64", ""))
-                isServiceRunning = (ctrl.Status = ServiceProcess.ServiceControllerStatus.Running)
+                Using ctrl As New ServiceProcess.ServiceController("DataLoaderService" & If(Environment.Is64BitProcess, "64", ""))
+                    isServiceRunning = (ctrl.Status = ServiceProcess.ServiceControllerStatus.Running)
+                End Using
             Catch ex As Exception
             End Try
         End If
@@ -244,7 +245,8 @@ Public Class StatusPopup
         Dim sp = New SettingsPopup(Me)
         sp.StartPosition = FormStartPosition.CenterScreen
         sp.ShowDialog()
-        sp.Activate()
+        sp.Dispose()
+        Activate()
     End Sub
 
     Private Sub Quit()
@@ -284,12 +286,18 @@ Public Class StatusPopup
         End If
 
         ' The XML is read in file order and reversed, so the last entry written is shown at the
-        ' top. Each entry needs "type", "name", "date", "status" and "output" children. A missing
-        ' "type" makes .Value throw.
-        Dim doc As Xml.Linq.XDocument = Xml.Linq.XDocument.Load(_LogFilePath)
+        ' top. Each entry has "type", "name", "date", "status" and "output" children. A log that the
+        ' service is still writing, or a malformed one, shows no entries until the next refresh.
+        Dim doc As Xml.Linq.XDocument
+        Try
+            doc = Xml.Linq.XDocument.Load(_LogFilePath)
+        Catch ex As Exception
+            _LogList.Show()
+            Return
+        End Try
         For Each e As Xml.Linq.XElement In doc.Root.Elements.Reverse
             Dim img As Image = Nothing
-            Select Case e.Element("type").Value
+            Select Case CStr(e.Element("type"))
                 Case "access"
                     img = My.Resources.Access
                 Case "cassandra"
@@ -310,14 +318,17 @@ Public Class StatusPopup
                     img = My.Resources.SQLServer
                 Case "postgresql"
                     img = My.Resources.Postgres
-                ' Unknown types get the ODBC icon.
+                ' Unknown or missing types get the ODBC icon.
                 Case Else
                     img = My.Resources.ODBC
             End Select
 
             ' The elements are converted to String and Date through XElement's conversion
-            ' operators, so "date" must be valid XML dateTime text.
-            _LogList.Items.Add(New LogListItem(img, e.Element("name"), e.Element("date"), e.Element("status"), e.Element("output")))
+            ' operators. An entry whose "date" is missing or not valid XML dateTime text is left out.
+            Try
+                _LogList.Items.Add(New LogListItem(img, e.Element("name"), e.Element("date"), e.Element("status"), e.Element("output")))
+            Catch ex As Exception
+            End Try
         Next
         _LogList.Show()
     End Sub

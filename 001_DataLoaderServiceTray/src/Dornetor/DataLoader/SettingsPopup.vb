@@ -33,11 +33,14 @@ Public Class SettingsPopup
         Me.FormBorderStyle = FormBorderStyle.FixedSingle
 
         ' The font bytes are copied into unmanaged memory for AddMemoryFont. The collection and
-        ' buffer are Shared, so every new popup adds another copy, and only Families(0) is used.
-        Dim fontData As Byte() = My.Resources.OpenSans_Regular
-        _FontBuffer = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(fontData.Length)
-        System.Runtime.InteropServices.Marshal.Copy(fontData, 0, _FontBuffer, fontData.Length)
-        _Fonts.AddMemoryFont(_FontBuffer, fontData.Length)
+        ' buffer are Shared, so the first popup adds the one copy that later popups use, and only
+        ' Families(0) is used.
+        If _FontBuffer = IntPtr.Zero Then
+            Dim fontData As Byte() = My.Resources.OpenSans_Regular
+            _FontBuffer = System.Runtime.InteropServices.Marshal.AllocCoTaskMem(fontData.Length)
+            System.Runtime.InteropServices.Marshal.Copy(fontData, 0, _FontBuffer, fontData.Length)
+            _Fonts.AddMemoryFont(_FontBuffer, fontData.Length)
+        End If
 
         _OpenSansFont = _Fonts.Families(0)
 

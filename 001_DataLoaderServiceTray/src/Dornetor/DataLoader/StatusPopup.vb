@@ -260,9 +260,10 @@ Partial Public Class StatusPopup
         Else
             Try
                 ' A 64-bit process looks for the service name with "64" appended.
-                Dim dataLoaderService As New System.ServiceProcess.ServiceController("DataLoaderService" + If(Environment.Is64BitProcess, "64", ""))
-                ' A service that is not installed throws, which is reported as stopped.
-                isRunning = dataLoaderService.Status = ServiceProcess.ServiceControllerStatus.Running
+                Using dataLoaderService As New System.ServiceProcess.ServiceController("DataLoaderService" + If(Environment.Is64BitProcess, "64", ""))
+                    ' A service that is not installed throws, which is reported as stopped.
+                    isRunning = dataLoaderService.Status = ServiceProcess.ServiceControllerStatus.Running
+                End Using
             Catch ex As Exception
             End Try
         End If
@@ -316,7 +317,8 @@ Partial Public Class StatusPopup
         Dim settingsPopup As New SettingsPopup(Me)
         settingsPopup.StartPosition = FormStartPosition.CenterScreen
         settingsPopup.ShowDialog()
-        settingsPopup.Activate()
+        settingsPopup.Dispose()
+        Me.Activate()
     End Sub
 
     Private Shadows Sub Quit()
@@ -358,15 +360,21 @@ Partial Public Class StatusPopup
             Exit Sub
         End If
 
-        ' A malformed log file throws here, and nothing in this method catches it.
-        Dim logXmlDoc As XDocument = XDocument.Load(_LogFilePath)
+        ' A log that the service is still writing, or a malformed one, shows no entries until the
+        ' next refresh.
+        Dim logXmlDoc As XDocument
+        Try
+            logXmlDoc = XDocument.Load(_LogFilePath)
+        Catch ex As Exception
+            _LogList.Show()
+            Exit Sub
+        End Try
         ' Reverse puts the entries that come last in the file at the top of the list.
         For Each logItem In logXmlDoc.Root.Elements.Reverse
             logItemImage = Nothing
 
-            ' Every entry needs a type child; a missing one stops the whole load with an
-            ' exception.
-            Select Case logItem.Element("type").Value
+            ' An entry without a type child gets the fallback icon.
+            Select Case CStr(logItem.Element("type"))
                 Case "access"
                     logItemImage = My.Resources.Access
                 Case "cassandra"
@@ -393,9 +401,12 @@ Partial Public Class StatusPopup
             End Select
 
 
-            ' The elements are converted to String and Date. The date text must be in a form the
-            ' XElement-to-Date conversion accepts.
-            _LogList.Items.Add(New LogListItem(logItemImage, logItem.Element("name"), logItem.Element("date"), logItem.Element("status"), logItem.Element("output")))
+            ' The elements are converted to String and Date. An entry whose date is missing or not
+            ' in a form the XElement-to-Date conversion accepts is left out.
+            Try
+                _LogList.Items.Add(New LogListItem(logItemImage, logItem.Element("name"), logItem.Element("date"), logItem.Element("status"), logItem.Element("output")))
+            Catch ex As Exception
+            End Try
         Next
         ' Undoes the Hide from a previous refresh that found no log file.
         _LogList.Show()
