@@ -122,7 +122,8 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
 
         var unwritten = NewHeader(t, "PAYEVNT0003", withPayee: true);
         Assert.Equal(McsExitCodes.ExportXMLReportError, SuperChoice(Params(SbrGateway.SC, t, unwritten, fileName: Path.Combine(file, "missing.xml"))));
-        Assert.Equal(((int)SbrHeaderStatus.ERROR, null), (fx.Db.Header(t, unwritten).Status, fx.Db.Header(t, unwritten).StpResponse));
+        var failed = fx.Db.Header(t, unwritten);
+        Assert.Equal(((int)SbrHeaderStatus.ERROR, null), (failed.Status, failed.StpResponse));
     }
 
     [Fact]
@@ -136,7 +137,8 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
 
         var unknownMessage = fx.Db.MeridianRows.HeaderSent0003;
         Assert.Equal(McsExitCodes.UnknownError, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, unknownMessage)));
-        Assert.Equal(((int)SbrHeaderStatus.ERROR, "Not Found"), (fx.Db.Header(DbTypeEnum.Meridian, unknownMessage).Status, fx.Db.Header(DbTypeEnum.Meridian, unknownMessage).Message));
+        var notFound = fx.Db.Header(DbTypeEnum.Meridian, unknownMessage);
+        Assert.Equal(((int)SbrHeaderStatus.ERROR, "Not Found"), (notFound.Status, notFound.Message));
         Assert.Single(logs);
 
         Assert.Equal(McsExitCodes.InvalidParamsError, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, 99999)));
