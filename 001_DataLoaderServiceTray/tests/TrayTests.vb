@@ -115,12 +115,12 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T1_StatusIsStoppedWithoutTheService()
+    Public Sub StatusIsStoppedWithoutTheService()
         Assert.Equal("Stopped", Field(Of Label)(OpenStatus(), "_ServiceStatusValue").Text)
     End Sub
 
     <Fact>
-    Public Sub T1_PortableWithALivePid_ShowsRunningOrTheTokenProblem()
+    Public Sub PortableWithALivePid_ShowsRunningOrTheTokenProblem()
         MakePortableAndRunning()
         Assert.Equal("security token not set", Field(Of Label)(OpenStatus(), "_ServiceStatusValue").Text)
 
@@ -138,7 +138,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T2_RecentlyLoaded_NewestFirstWithIcons_OrNothingYet()
+    Public Sub RecentlyLoaded_NewestFirstWithIcons_OrNothingYet()
         Dim empty As StatusPopup = OpenStatus()
         Assert.Equal("Nothing happened yet.", Field(Of Label)(empty, "_NoLog").Text)
         Assert.Empty(Field(Of ListBox)(empty, "_LogList").Items)
@@ -157,7 +157,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T2_RecentlyLoaded_AHalfWrittenLogOrAnEntryWithoutTypeOrDate_LeavesTheWindowOpen()
+    Public Sub RecentlyLoaded_AHalfWrittenLogOrAnEntryWithoutTypeOrDate_LeavesTheWindowOpen()
         ' Both versions of the status window read the log the same way.
         For Each open As Func(Of Form) In New Func(Of Form)() {Function() New StatusPopup(), Function() New DataLoaderServiceTray.StatusPopup()}
             Dim logged As Func(Of String, String()) =
@@ -203,7 +203,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T3_Settings_ShowsTheTokenAndTheServerVersion_UpToDateOrTheDownloadLink()
+    Public Sub Settings_ShowsTheTokenAndTheServerVersion_UpToDateOrTheDownloadLink()
         MachineInfo.SetToken("registered")
         Dim status As StatusPopup = OpenStatus()
         WithSettings(status,
@@ -227,7 +227,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T3_Settings_ServerUnreachable_VersionUnknownWithTheError()
+    Public Sub Settings_ServerUnreachable_VersionUnknownWithTheError()
         Configuration.Write("WsUrl", "http://127.0.0.1:1/talvolio/")
         WithSettings(OpenStatus(),
             Sub(settings)
@@ -239,7 +239,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T4_Save_StoresProxyAndAutoUpdate_AnAcceptedTokenIsStoredAndTheStatusRefreshed()
+    Public Sub Save_StoresProxyAndAutoUpdate_AnAcceptedTokenIsStoredAndTheStatusRefreshed()
         MakePortableAndRunning()
         Dim status As StatusPopup = OpenStatus()
         Dim closed As Boolean = False
@@ -267,7 +267,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T4_Save_ARefusedTokenGivesTheMessageBox_ThePreviousTokenStaysAndTheWindowStaysOpen()
+    Public Sub Save_ARefusedTokenGivesTheMessageBox_ThePreviousTokenStaysAndTheWindowStaysOpen()
         MachineInfo.SetToken("registered")
         WithSettings(OpenStatus(),
             Sub(settings)
@@ -282,7 +282,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T4_Save_AChangedProxyOutsidePortableMode_GivesTheRestartNoticeAndCloses()
+    Public Sub Save_AChangedProxyOutsidePortableMode_GivesTheRestartNoticeAndCloses()
         Dim closed As Boolean = False
         WithSettings(OpenStatus(),
             Sub(settings)
@@ -296,7 +296,7 @@ Public Class TrayTests
     End Sub
 
     <Fact>
-    Public Sub T5_Cancel_ClosesSettingsAndStoresNothing()
+    Public Sub Cancel_ClosesSettingsAndStoresNothing()
         MachineInfo.SetToken("registered")
         Dim before As String = IO.File.ReadAllText(Configuration.SETTINGS_FILE_PATH)
         Dim closed As Boolean = False

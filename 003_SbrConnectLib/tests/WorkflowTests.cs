@@ -59,7 +59,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     }
 
     [Fact]
-    public void S1_SuperChoiceAuthenticateCredential()
+    public void SuperChoiceAuthenticateCredential()
     {
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, 0, SuperChoiceOption.AuthenticateCredential)));
         var refused = Params(SbrGateway.SC, DbTypeEnum.WageEasy, 0, SuperChoiceOption.AuthenticateCredential);
@@ -76,7 +76,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     [InlineData(DbTypeEnum.Meridian, "PAYEVNT0004")]
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0003")]
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0004")]
-    public void S2_S4_SuperChoiceSubmitThenResult(DbTypeEnum t, string serviceType)
+    public void SuperChoiceSubmitThenResult(DbTypeEnum t, string serviceType)
     {
         var id = NewHeader(t, serviceType, withPayee: true);
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, t, id)));
@@ -94,7 +94,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     }
 
     [Fact]
-    public void S3_SuperChoiceSubmitUpdate_LeavesTheTotalsOut()
+    public void SuperChoiceSubmitUpdate_LeavesTheTotalsOut()
     {
         var id = fx.Db.MeridianRows.Header0004U;
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.Meridian, id)));
@@ -110,7 +110,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     [Theory]
     [InlineData(DbTypeEnum.Meridian, "PAYEVNT EXPORTED")]
     [InlineData(DbTypeEnum.WageEasy, null)]
-    public void S5_ExportXMLReport_WritesThePayloadAndMarksTheHeader(DbTypeEnum t, string payEventMessage)
+    public void ExportXMLReport_WritesThePayloadAndMarksTheHeader(DbTypeEnum t, string payEventMessage)
     {
         var id = NewHeader(t, "PAYEVNT0003", withPayee: true);
         var file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".xml");
@@ -127,7 +127,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     }
 
     [Fact]
-    public void S6_GatewayErrors_BadRequestStored_OtherFailuresUnknown_UnknownHeaderInvalid()
+    public void GatewayErrors_BadRequestStored_OtherFailuresUnknown_UnknownHeaderInvalid()
     {
         var unreadable = NewHeader(DbTypeEnum.WageEasy, "PAYEVNT0003", withPayee: false);
         Assert.Equal(McsExitCodes.Success, SuperChoice(Params(SbrGateway.SC, DbTypeEnum.WageEasy, unreadable)));
@@ -146,7 +146,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     }
 
     [Fact]
-    public void A1_A2_AagTokenFirstTimeStoredEncrypted_Reused_Refreshed_Refused()
+    public void AagTokenFirstTimeStoredEncrypted_Reused_Refreshed_Refused()
     {
         using (var c = PayrollDatabases.Pg(fx.Db.Meridian.CommonDatabaseName))
             c.Execute("delete from aag_token");
@@ -187,7 +187,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0003U")]
     [InlineData(DbTypeEnum.WageEasy, "PAYEVNT0004")]
     [InlineData(DbTypeEnum.Meridian, "PAYEVNT0004U  ")]
-    public void A3_A4_AagLodgeThenResult(DbTypeEnum t, string serviceType)
+    public void AagLodgeThenResult(DbTypeEnum t, string serviceType)
     {
         var id = NewHeader(t, serviceType, withPayee: true);
         Assert.Equal(McsExitCodes.Success, Aag(Params(SbrGateway.AAG, t, id)));
@@ -205,7 +205,7 @@ public class WorkflowTests : IClassFixture<GatewayFixture>
     }
 
     [Fact]
-    public void A3_AagLodge_AnUnknownReplyIsAnError()
+    public void AagLodge_AnUnknownReplyIsAnError()
     {
         var gateway = WebApplication.Create(new[] { "--urls", "http://127.0.0.1:0" });
         gateway.MapPost("/batch-lodge", () => Results.Json(new { result = "Queued" }));

@@ -28,7 +28,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     void Seed(string route, object item) => Assert.True(api.GetClient().PostAsJsonAsync(route, item).Result.IsSuccessStatusCode);
 
     [Fact]
-    public void W01_UsersAndUserTypes()
+    public void UsersAndUserTypes()
     {
         Seed("api/UserType/", new UserTypeView());
         Assert.NotEmpty(api.GetUserTypes());
@@ -44,7 +44,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W02_ConnectionChecks_RefuseWrongCredentials()
+    public void ConnectionChecks_RefuseWrongCredentials()
     {
         Assert.Equal(HttpStatusCode.OK, api.GetConnectApi());
         Assert.Equal(HttpStatusCode.OK, api.AuthenticateAmiUser());
@@ -60,7 +60,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W03_ChangeEmployeeRequests()
+    public void ChangeEmployeeRequests()
     {
         var status = "Pending" + tag;
         var first = Posted<ChangeEmployeeView>(api.PostChangeEmployeeViewHttpResponse(new ChangeEmployeeView { ChangeStatus = status }));
@@ -78,7 +78,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W03_ByIdAndChangeStatus_DropsRejectedAndMergesWithoutRepeats()
+    public void ChangeEmployeeByIdAndChangeStatus_DropsRejectedAndMergesWithoutRepeats()
     {
         var status = "Approved" + tag;
         var old = Posted<ChangeEmployeeView>(api.PostChangeEmployeeViewHttpResponse(new ChangeEmployeeView { ChangeStatus = status }));
@@ -93,7 +93,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W03_StatusUpdateWithRetries_TriesAgainAfterAFailure()
+    public void ChangeEmployeeStatusUpdateWithRetries_TriesAgainAfterAFailure()
     {
         var item = Posted<ChangeEmployeeView>(api.PostChangeEmployeeViewHttpResponse(new ChangeEmployeeView { ChangeStatus = "New" }));
         Assert.True(api.PostChangeEmployeeStatusUpdateWithRetries(new ChangeEmployeeStatusUpdateView { ChangeEmployeeId = item.ChangeEmployeeId, ChangeStatus = "Sent" }, 2).IsSuccessStatusCode());
@@ -105,7 +105,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W04_WageEasyChangeEmployeeRequests()
+    public void WageEasyChangeEmployeeRequests()
     {
         var status = "Pending" + tag;
         var first = Posted<WeChangeEmployeeView>(api.PostWeChangeEmployeeViewHttpResponse(new WeChangeEmployeeView { ChangeStatus = status }));
@@ -120,7 +120,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W05_LeavePlanning()
+    public void LeavePlanning()
     {
         var status = "Open" + tag;
         var plan = Posted<LeavePlanningView>(api.PostLeavePlanningViewHttpResponse(new LeavePlanningView { LeavePlanningStatus = status }));
@@ -133,7 +133,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W06_LeaveApplications()
+    public void LeaveApplications()
     {
         var status = "Applied" + tag;
         var a = Posted<LeaveApplicationView>(api.PostLeaveApplicationViewHttpResponse(new LeaveApplicationView { ChangeStatus = status, ReferenceNumber = "R" + tag }));
@@ -154,7 +154,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W07_LeaveHistory()
+    public void LeaveHistory()
     {
         var since = new DateTime(2026, 1, 1);
         var history = new List<LeaveApplicationView>
@@ -174,7 +174,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W08_MifData()
+    public void MifData()
     {
         var status = "New" + tag;
         var mif = Posted<MifDataView>(api.PostMifDataViewHttpResponse(new MifDataView { MifDataStatus = status }));
@@ -186,14 +186,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W09_OnBoarding()
+    public void OnBoarding()
     {
         var onBoarding = Posted<OnBoardingView>(api.PostOnBoarding(new OnBoardingView()));
         Assert.Equal(onBoarding.OnBoardingId, api.GetOnBoarding(onBoarding.OnBoardingId).OnBoardingId);
     }
 
     [Fact]
-    public void W10_Lookups()
+    public void Lookups()
     {
         var type = "T" + tag;
         api.PostLookupViewHttpResponse(new LookupView { Type = type, Code = "A" });
@@ -204,7 +204,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W10_LookupListPostedInTheBackground_ArrivesAtTheServer()
+    public void LookupListPostedInTheBackground_ArrivesAtTheServer()
     {
         var type = "T" + tag;
         api.PostLookupViewListHttpResponseAsync(new List<LookupView> { new LookupView { Type = type, Code = "C" } });
@@ -212,7 +212,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W11_ServiceInfo()
+    public void ServiceInfo()
     {
         api.PostServiceInfoViewListHttpResponse(new List<ServiceInfoView>
         {
@@ -227,7 +227,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W12_Employees()
+    public void Employees()
     {
         var changed = new DateTime(2026, 6, 1);
         Assert.True(api.PostEmployeeListHttpResponse(new List<EmployeeView>
@@ -254,14 +254,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W12_LiveEmployeeDetails_ReadAsTheEmployeesJsonText()
+    public void LiveEmployeeDetails_ReadAsTheEmployeesJsonText()
     {
         api.PostEmployeeListHttpResponse(new List<EmployeeView> { new EmployeeView { EmployeeCode = "L" + tag } });
         Assert.Contains("\"L" + tag + "\"", api.GetLiveEmployeeDetails("L" + tag).Result);
     }
 
     [Fact]
-    public void W13_Notifications()
+    public void Notifications()
     {
         var note = api.AddNotification(new NotificationView()).Content.ReadAsAsync<NotificationView>().Result;
         Assert.Contains(api.GetAllNotifications(), n => n.NotificationId == note.NotificationId);
@@ -271,7 +271,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W14_CustomersAndDatabases()
+    public void CustomersAndDatabases()
     {
         var customer = api.AddCustomer(new CustomerView()).Content.ReadAsAsync<CustomerView>().Result;
         Assert.Equal(customer.CustomerGuid, api.GetCustomer(customer.CustomerGuid.ToString()).CustomerGuid);
@@ -287,7 +287,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W15_SessionLog_QueryBuiltFromTheFiltersGiven()
+    public void SessionLog_QueryBuiltFromTheFiltersGiven()
     {
         Seed("api/SessionLog/", new SessionLogView { UserName = "u" + tag, PayrollDbToken = "db1", Date = new DateTime(2026, 7, 1) });
         Seed("api/SessionLog/", new SessionLogView { UserName = "u" + tag, PayrollDbToken = "db2", Date = new DateTime(2026, 7, 5), IsError = true });
@@ -302,7 +302,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W16_Versions()
+    public void Versions()
     {
         var first = Posted<VersionView>(api.AddVersion(new VersionView()));
         var latest = Posted<VersionView>(api.AddVersion(new VersionView()));
@@ -312,7 +312,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W17_PayAdviceAndPaymentSummaryPdfs()
+    public void PayAdviceAndPaymentSummaryPdfs()
     {
         var end = new DateTime(2026, 7, 14);
         var advice = Posted<PayAdvicePDFView>(api.PostPayAdvicePdfwHttpResponse(new PayAdvicePDFView { EmpCode = "E" + tag, PeriodEndDate = end }));
@@ -326,7 +326,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W18_LeaveReasonsUserDefinedFieldsPayFrequencies()
+    public void LeaveReasonsUserDefinedFieldsPayFrequencies()
     {
         api.PostLeaveReasonViewListHttpResponse(new List<LeaveReasonView> { new LeaveReasonView(), new LeaveReasonView() });
         Assert.True(api.GetLeaveReasons().Items.Count >= 2);
@@ -339,7 +339,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W18_LeaveReasonListPostedInTheBackground_ArrivesAtTheServer()
+    public void LeaveReasonListPostedInTheBackground_ArrivesAtTheServer()
     {
         var id = new Random().Next(1000000, int.MaxValue);
         api.PostLeaveReasonViewListHttpResponseAsync(new List<LeaveReasonView> { new LeaveReasonView { LeaveReasonId = id } });
@@ -347,14 +347,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W19_TimeoutTest_FailsWhenTheClientGivesUpFirst()
+    public void TimeoutTest_FailsWhenTheClientGivesUpFirst()
     {
         Assert.True(api.PostTimeoutTestHttpResponse(1, -1).IsSuccessStatusCode());
         Assert.ThrowsAny<Exception>(() => api.PostTimeoutTestHttpResponse(3, 1));
     }
 
     [Fact]
-    public void W20_PublicHolidaysAndWorkPatterns()
+    public void PublicHolidaysAndWorkPatterns()
     {
         Assert.True(api.PostEmployeeWorkdaysHttpResponse(new List<PublicHolidayView> { new PublicHolidayView() }).IsSuccessStatusCode);
         Assert.NotEmpty(api.GetPublicHolidays());
@@ -363,7 +363,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W21_Timesheets()
+    public void Timesheets()
     {
         var batch = Posted<TimesheetBatchView>(api.PostTimesheetBatchViewHttpResponse(new TimesheetBatchView { ExternalBatchId = "X" + tag, Status = "New" }));
         api.PostTimesheetEmployeeViewHttpResponse(new List<TimesheetEmployeeView> { new TimesheetEmployeeView { BatchId = batch.TimesheetBatchId, ExternalBatchId = "X" + tag }, new TimesheetEmployeeView { BatchId = batch.TimesheetBatchId, ExternalBatchId = "X" + tag } });
@@ -375,14 +375,14 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W22_TeamsAndMemberships()
+    public void TeamsAndMemberships()
     {
         Assert.True(api.PostTeamsListHttpResponse(new List<TeamView> { new TeamView(), new TeamView() }).IsSuccessStatusCode);
         Assert.Equal(2, api.PostEmpMembershipListHttpResponse(new List<MembershipView> { new MembershipView(), new MembershipView() }).Content.ReadAsAsync<List<MembershipView>>().Result.Select(m => m.MembershipId).Distinct().Count());
     }
 
     [Fact]
-    public void W23_AnnualisedSalaryImports()
+    public void AnnualisedSalaryImports()
     {
         var status = "New" + tag;
         Seed("api/AnnualisedSalImportHeader/", new[] { new AnnualisedSalImportHeaderView { AnnualisedSalImportHeaderStatus = status }, new AnnualisedSalImportHeaderView { AnnualisedSalImportHeaderStatus = status } });
@@ -393,7 +393,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W24_ClientConfigPostedToTheAuthDbWithoutCredentials()
+    public void ClientConfigPostedToTheAuthDbWithoutCredentials()
     {
         Assert.True(new WebApiConnect().PostMCSClientConfigtoAuthDB(new List<ClientServerConnectionView> { new ClientServerConnectionView() }, server.Url).IsSuccessStatusCode());
         Assert.Null(api.PostMCSClientConfigtoAuthDB(new List<ClientServerConnectionView>(), string.Empty));
@@ -401,7 +401,7 @@ public class WebApiConnectTests : IClassFixture<WebApiServerFixture>
     }
 
     [Fact]
-    public void W25_Errors_LoggedOrThrownAndNullReturned()
+    public void Errors_LoggedOrThrownAndNullReturned()
     {
         Assert.Null(api.GetChangeEmployeeById(-1));
         Assert.Equal(new[] { "Error: NotFound" }, errors);
