@@ -367,9 +367,9 @@ Public Class SettingsPopup
             compatibilityLabel.Text = "Server version: " & result.Trim(""""c) & "."
             ' Versions are compared as numbers, not text, so 1.10.0 counts as newer than 1.9.0.
             ' This reads the same FileVersion shown in the current version label.
-            Dim sID As New Version(System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileVersion.ToString())
-            Dim sACVer As New Version(result.Trim(""""c))
-            If sACVer > sID Then
+            Dim mineVersion As New Version(System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileVersion.ToString())
+            Dim serverVersion As New Version(result.Trim(""""c))
+            If serverVersion > mineVersion Then
                 updateLabel.Text = "Download the most recent version."
                 updateLabel.ForeColor = Color.Blue
                 updateLabel.Cursor = Cursors.Hand

@@ -373,10 +373,10 @@ Public Class StatusPopup
             ' The date row sits 2 px below the 16 px name row, at y + 24, and is 12 px high.
             Dim dateBounds As Rectangle = New Rectangle(e.Bounds.X + PADDING + Image.Size.Width + PADDING + 2, e.Bounds.Y + PADDING + nameBounds.Height + 2, e.Bounds.Width - PADDING - Image.Size.Width - PADDING - StatusImage.Size.Width - PADDING, NAME_FONT_SIZE)
             e.Graphics.DrawString(Name,
-                                     New Font(_OpenSansFont, 12, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(16, 16, 16)),
+                                     New Font(_OpenSansFont, NAME_FONT_SIZE, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(16, 16, 16)),
                                      nameBounds, New StringFormat(StringFormatFlags.NoWrap))
             e.Graphics.DrawString([Date].ToShortDateString & " " & [Date].ToShortTimeString,
-                                     New Font(_OpenSansFont, 10, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(160, 160, 160)),
+                                     New Font(_OpenSansFont, DATE_FONT_SIZE, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(160, 160, 160)),
                                      dateBounds, New StringFormat(StringFormatFlags.NoWrap))
 
             ' Right-aligned and centred vertically using the icon width. A 16 px icon in a 40 px

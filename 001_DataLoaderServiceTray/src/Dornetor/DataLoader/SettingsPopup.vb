@@ -130,7 +130,7 @@ Public Class SettingsPopup
         lbMessage.BackColor = Color.Transparent
         lbMessage.Font = New Font(_OpenSansFont, 12, FontStyle.Regular, GraphicsUnit.Pixel)
         lbMessage.ForeColor = Color.FromArgb(32, 32, 32)
-        lbMessage.Width = POPUP_HEIGHT
+        lbMessage.Width = 250
         lbMessage.Height = 18
         lbMessage.Top = 134
         lbMessage.Left = 20

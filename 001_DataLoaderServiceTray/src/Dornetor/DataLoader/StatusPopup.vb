@@ -71,8 +71,8 @@ Partial Public Class StatusPopup
             ' status icon, so the name and date never overlap the icons.
             Dim _dateRect As New Rectangle(e.Bounds.X + PADDING + Me.Image.Size.Width + PADDING + 2, e.Bounds.Y + PADDING + _nameRect.Height + 2, e.Bounds.Width - PADDING - Me.Image.Size.Width - PADDING - Me.StatusImage.Size.Width - PADDING, NAME_FONT_SIZE)
 
-            e.Graphics.DrawString(Me.Name, New Font(_OpenSansFont, 12, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(16, 16, 16)), _nameRect, New StringFormat(StringFormatFlags.NoWrap))
-            e.Graphics.DrawString(Me.Date.ToShortDateString & " " & Me.Date.ToShortTimeString, New Font(_OpenSansFont, 10, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(160, 160, 160)), _dateRect, New StringFormat(StringFormatFlags.NoWrap))
+            e.Graphics.DrawString(Me.Name, New Font(_OpenSansFont, NAME_FONT_SIZE, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(16, 16, 16)), _nameRect, New StringFormat(StringFormatFlags.NoWrap))
+            e.Graphics.DrawString(Me.Date.ToShortDateString & " " & Me.Date.ToShortTimeString, New Font(_OpenSansFont, DATE_FONT_SIZE, FontStyle.Regular, GraphicsUnit.Pixel), New SolidBrush(Color.FromArgb(160, 160, 160)), _dateRect, New StringFormat(StringFormatFlags.NoWrap))
             e.Graphics.DrawImage(Me.StatusImage, e.Bounds.X + e.Bounds.Width - PADDING - Me.StatusImage.Width, e.Bounds.Y + CInt((e.Bounds.Height - Me.StatusImage.Width) / 2), Me.StatusImage.Width, Me.StatusImage.Height)
 
             ' draw bottom border
