@@ -164,7 +164,7 @@ namespace RalreNo
                         _xmlFileList.Add(_fileDetail);
                     }
                 }
-                return (_xmlFileList);
+                return _xmlFileList;
             }
         }
 

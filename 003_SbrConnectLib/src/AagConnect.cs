@@ -22,7 +22,7 @@ namespace SbrConnectLib
         private static DateTime? GetTokenExpiry(string token)
         {
             var jwtHandler = new JwtSecurityTokenHandler();
-            if (!jwtHandler.CanReadToken(token)) throw new Exception($"Invalid token");
+            if (!jwtHandler.CanReadToken(token)) throw new Exception("Invalid token");
             var jwtToken = jwtHandler.ReadJwtToken(token);
 
             var expClaim = jwtToken.Claims.FirstOrDefault(claim => claim.Type == "exp");
@@ -214,13 +214,13 @@ namespace SbrConnectLib
       
             var response = await client.SendAsync(request);         // This may throw an exception if it's unable to make the connection 
             var responseContent = await response.Content.ReadAsStringAsync();
-            batchLodgeResult.BatchLodgeResponse = ParseJsonResponse(responseContent); ;
+            batchLodgeResult.BatchLodgeResponse = ParseJsonResponse(responseContent);
       
 
             if (batchLodgeResult.BatchLodgeResponse is BatchLodgeResponseSuccess)
             {
                 batchLodgeResult.ErrorMessage = "Submission Initiated";
-                batchLodgeResult.ResponsePayload = responseContent.ToString();
+                batchLodgeResult.ResponsePayload = responseContent;
                 batchLodgeResult.SuccessfulInteraction = true;
                 batchLodgeResult.Status = AagEnums.AagPayloadStatus.AwaitingResponse;
             }
@@ -229,7 +229,7 @@ namespace SbrConnectLib
                 if (batchLodgeResult.BatchLodgeResponse is BatchLodgeResponseUnauthorised batchLodgeResponseUnauthorised)
                 {
                     batchLodgeResult.ErrorMessage = batchLodgeResponseUnauthorised.Message;
-                    batchLodgeResult.ResponsePayload = responseContent.ToString();
+                    batchLodgeResult.ResponsePayload = responseContent;
                     batchLodgeResult.SuccessfulInteraction = false;
                     batchLodgeResult.Status = AagEnums.AagPayloadStatus.ErrorResponse;
                 }

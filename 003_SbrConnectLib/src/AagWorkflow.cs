@@ -152,7 +152,7 @@ namespace SbrConnectLib
             }
             catch (UnauthorizedAccessException ex)
             {
-                SaveExceptionToSbrHeader(SuperChoiceParams.SbrHeaderId, $"Unauthorized", $"Service Type {SuperChoiceParams.ServiceType.ToString()}", payload);
+                SaveExceptionToSbrHeader(SuperChoiceParams.SbrHeaderId, "Unauthorized", $"Service Type {SuperChoiceParams.ServiceType}", payload);
                 progLogs.Invoke(ex.ToString());
                 return McsExitCodes.UnauthorisedError;
             }
@@ -165,7 +165,7 @@ namespace SbrConnectLib
             }
             catch (Exception ex)
             {
-                SaveExceptionToSbrHeader(SuperChoiceParams.SbrHeaderId, ex.Message, $"Service Type {SuperChoiceParams.ServiceType.ToString()}\r\n{ex.ToString()}", payload);
+                SaveExceptionToSbrHeader(SuperChoiceParams.SbrHeaderId, ex.Message, $"Service Type {SuperChoiceParams.ServiceType}\r\n{ex}", payload);
                 progLogs.Invoke(ex.ToString());
                 return McsExitCodes.UnknownError;
             }

@@ -357,7 +357,7 @@ namespace SbrConnectLib
             if (resp.StatusCode == HttpStatusCode.Forbidden || resp.StatusCode == HttpStatusCode.Unauthorized)
             {
                 var ex = resp.Content.ReadAsStringAsync().Result;
-                throw new UnauthorizedAccessException(resp.StatusCode.ToString() + ". Error: " + (string)ex);
+                throw new UnauthorizedAccessException(resp.StatusCode.ToString() + ". Error: " + ex);
             }
             if (resp.StatusCode == HttpStatusCode.BadRequest)
             {

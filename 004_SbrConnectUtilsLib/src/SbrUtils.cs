@@ -112,7 +112,7 @@ namespace SbrConnectUtilsLib
 
         private static bool inoe(string str)
         {
-            return (string.IsNullOrWhiteSpace(str));
+            return string.IsNullOrWhiteSpace(str);
         }
 
         private static bool hasval(decimal? dec)
@@ -260,7 +260,7 @@ namespace SbrConnectUtilsLib
             output.Payee.EmployerConditions = (payEvntEmpView.PayeeCommencementDate != null || payEvntEmpView.PayeeCessationDate != null) ? new EmployerConditions()
             {
                 EmploymentStartD = payEvntEmpView.PayeeCommencementDate.GetValueOrDefault(),
-                EmploymentStartDSpecified = (payEvntEmpView.PayeeCommencementDate == null) ? false : true
+                EmploymentStartDSpecified = payEvntEmpView.PayeeCommencementDate != null
             } : null;
 
             if (payEvntEmpView.PayeeCessationDate != null && payEvntEmpView.PayeeCessationDate > DateTime.Parse("01/01/1901"))
