@@ -658,21 +658,21 @@ namespace WebAPIConnectLib
         public WebApiResponse PostChangeEmployeeStatusUpdateWithRetries(ChangeEmployeeStatusUpdateView update, int retryCount)
         {
             WebApiResponse apiResp = null;
-            bool seccess = false;
+            bool success = false;
             int count = 0;
-            while (!seccess && count <= retryCount)
+            while (!success && count <= retryCount)
             {
                 try
                 {
                     apiResp = PostChangeEmployeeStatusUpdate(update);
                     if (apiResp.IsSuccessStatusCode())
-                        seccess = true;
+                        success = true;
                 }
                 catch (Exception exc)
                 {
                     LogError("PostChangeEmployeeStatusUpdateWithRetries Unhandled error: " + exc.Message);
                 }   
-                if (seccess) {}
+                if (success) {}
                 else
                 {
                     count++;                    
@@ -894,7 +894,7 @@ namespace WebAPIConnectLib
         }
         public LookupView GetTestLeaveReason(int timeoutSeconds)
         {
-            var response = GetAsyncResponse(String.Format("api/TestLeaveReasons"), timeoutSeconds);
+            var response = GetAsyncResponse("api/TestLeaveReasons", timeoutSeconds);
             if (response == null)
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
@@ -1069,8 +1069,8 @@ namespace WebAPIConnectLib
                 return null;
             if (HandleResponse(response) == HttpStatusCode.OK)
             {
-                var dbViwe = response.Content.ReadAsAsync<PayrollDatabaseView>().Result;
-                return dbViwe;
+                var dbView = response.Content.ReadAsAsync<PayrollDatabaseView>().Result;
+                return dbView;
             }
             return null;
         }
@@ -1181,7 +1181,7 @@ namespace WebAPIConnectLib
             }
 
             queryString = queryString.Substring(0, queryString.Length - 1);
-            var response = GetAsyncResponse(string.Format(queryString));
+            var response = GetAsyncResponse(queryString);
             if (response == null)
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
@@ -1303,7 +1303,7 @@ namespace WebAPIConnectLib
 
         public List<UserDefinedFieldView> GetUserDefinedFieldList()
         {
-            var response = GetAsyncResponse(string.Format("api/UserDefinedField"));
+            var response = GetAsyncResponse("api/UserDefinedField");
             if (response == null)
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
@@ -1327,7 +1327,7 @@ namespace WebAPIConnectLib
 
         public List<PayFrequencyView> GetPayFrequencyList()
         {
-            var response = GetAsyncResponse(string.Format("api/PayFrequency"));
+            var response = GetAsyncResponse("api/PayFrequency");
             if (response == null)
                 return null;
             if (HandleResponse(response) != HttpStatusCode.OK)
@@ -1407,7 +1407,7 @@ namespace WebAPIConnectLib
         }
         public List<PublicHolidayView> GetPublicHolidays()
         {
-            var response = GetAsyncResponse(string.Format("api/PublicHolidays/"));
+            var response = GetAsyncResponse("api/PublicHolidays/");
             if (response == null)
                 throw new Exception("No response returned");
             if (HandleResponse(response) != HttpStatusCode.OK)
